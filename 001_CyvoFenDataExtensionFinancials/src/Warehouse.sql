@@ -103,3 +103,28 @@ CREATE TABLE dbo.tblFiscalCalendar (
     W5Start datetime NOT NULL,
     W5End datetime NOT NULL
 );
+
+-- Element values (sales, guests, labor ...) by unit, day and element: the day's value, the same
+-- day last year and the period to date, with the day's name and its day in the fiscal period.
+CREATE TABLE dbo.tblUnitElementDaily (
+    Unit_Number varchar(10) NOT NULL,
+    BusinessDate datetime NOT NULL,
+    DOW varchar(10) NOT NULL,
+    DayInPeriod int NOT NULL,
+    ElementID int NOT NULL,
+    CurrentAmt float NOT NULL,
+    LYAmt float NOT NULL,
+    ToDateAmt float NOT NULL,
+    PRIMARY KEY (Unit_Number, BusinessDate, ElementID)
+);
+
+-- The portal, a database of its own: the names of the districts and regions Dim_Unit names.
+CREATE TABLE Portal.dbo.tblDistrict (
+    District varchar(30) NOT NULL PRIMARY KEY,
+    DistrictName varchar(60) NOT NULL
+);
+
+CREATE TABLE Portal.dbo.tblRegion (
+    Region varchar(30) NOT NULL PRIMARY KEY,
+    RegionName varchar(60) NOT NULL
+);

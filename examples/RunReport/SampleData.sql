@@ -75,3 +75,36 @@ INSERT INTO dbo.tblGLBudget (Unit_Number, FiscalYear, FiscalPeriod, DetailID, Am
     ('102', 2026, 12, 4000, -2480), ('102', 2026, 12, 5000, 744),
     ('201', 2026, 12, 4000, -3720), ('201', 2026, 12, 5000, 1116), ('201', 2026, 12, 6000, 930),
     ('202', 2026, 12, 4000, -1860), ('202', 2026, 12, 5000, 558);
+
+-- Reports: elements 1 to 27 each day from 12/1/2026 to 12/14/2026 for every unit open that day
+-- (202 closes on 12/10/2026). With f the unit number mod 7 and d the day in the period, a day's
+-- value is ElementID * f + d, last year's ElementID * f + 7, and the period to date adds the days.
+INSERT INTO dbo.tblUnitElementDaily (Unit_Number, BusinessDate, DOW, DayInPeriod, ElementID, CurrentAmt, LYAmt, ToDateAmt)
+SELECT u.Unit_Number, d.BusinessDate, d.DOW, d.DayInPeriod, t.n * 10 + o.n,
+    (t.n * 10 + o.n) * (CAST(u.Unit_Number AS int) % 7) + d.DayInPeriod,
+    (t.n * 10 + o.n) * (CAST(u.Unit_Number AS int) % 7) + 7,
+    d.DayInPeriod * (t.n * 10 + o.n) * (CAST(u.Unit_Number AS int) % 7) + d.DayInPeriod * (d.DayInPeriod + 1) / 2
+FROM (SELECT BusinessDate = '12/1/2026', DOW = 'Tue', DayInPeriod = 1
+    UNION ALL SELECT '12/2/2026', 'Wed', 2 UNION ALL SELECT '12/3/2026', 'Thu', 3 UNION ALL SELECT '12/4/2026', 'Fri', 4
+    UNION ALL SELECT '12/5/2026', 'Sat', 5 UNION ALL SELECT '12/6/2026', 'Sun', 6 UNION ALL SELECT '12/7/2026', 'Mon', 7
+    UNION ALL SELECT '12/8/2026', 'Tue', 8 UNION ALL SELECT '12/9/2026', 'Wed', 9 UNION ALL SELECT '12/10/2026', 'Thu', 10
+    UNION ALL SELECT '12/11/2026', 'Fri', 11 UNION ALL SELECT '12/12/2026', 'Sat', 12 UNION ALL SELECT '12/13/2026', 'Sun', 13
+    UNION ALL SELECT '12/14/2026', 'Mon', 14) as d
+CROSS JOIN (SELECT n = 0 UNION ALL SELECT 1 UNION ALL SELECT 2) as t
+CROSS JOIN (SELECT n = 0 UNION ALL SELECT 1 UNION ALL SELECT 2 UNION ALL SELECT 3 UNION ALL SELECT 4
+    UNION ALL SELECT 5 UNION ALL SELECT 6 UNION ALL SELECT 7 UNION ALL SELECT 8 UNION ALL SELECT 9) as o
+CROSS JOIN dbo.Dim_Unit as u
+WHERE t.n * 10 + o.n BETWEEN 1 AND 27 AND (u.unit_close_date IS NULL OR d.BusinessDate <= u.unit_close_date);
+
+-- The portal database's names for the districts and regions.
+INSERT INTO Portal.dbo.tblDistrict (District, DistrictName) VALUES ('D1', 'Downtown'), ('D2', 'Lakeside');
+INSERT INTO Portal.dbo.tblRegion (Region, RegionName) VALUES ('East', 'Eastern Region'), ('West', 'Western Region');
+
+-- The SRC layout (report 1): Beverage Sales is a hidden detail line, which the mini report leaves out.
+INSERT INTO dbo.tblGLReportDetailLayout1 (LayoutID, ReportID, DetailID, LineText, ReverseSign, AddIDs, SubtractIDs, CalcReportAmt, CalcDetailAmt, PercDivReportID, HideDetail) VALUES
+    (1, 1, 4000, 'Food Sales', 1, '', '', 0, 0, 3, 0),
+    (1, 2, 4100, 'Beverage Sales', 1, '', '', 0, 0, 3, 1),
+    (1, 3, 0, 'Total Sales', 0, '1,2', '', 1, 0, 3, 0),
+    (1, 4, 5000, 'Food Cost', 0, '', '', 0, 0, 3, 0),
+    (1, 5, 6000, 'Labor', 0, '', '', 0, 0, 3, 0),
+    (1, 6, 0, 'Profit', 0, '3', '4,5', 1, 0, 3, 0);
