@@ -250,7 +250,7 @@ Public Class StoredProcedures
 							If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(MTDName)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(MTDName) = 0
 							If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("ToDate")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(MTDName) += System.Convert.ToDouble(dr.Item("ToDate"))
 
-							If CType(dr.Item("businessdate"), Date).DayOfWeek = IIf(dayofweekstart > 0, dayofweekstart - 1, dayofweekstart - 1 + 6) And newweek Then
+							If CType(dr.Item("businessdate"), Date).DayOfWeek = IIf(dayofweekstart > 0, dayofweekstart - 1, dayofweekstart - 1 + 7) And newweek Then
 								WIM = WIM + 1
 								newweek = False
 							ElseIf CType(dr.Item("businessdate"), Date).DayOfWeek = dayofweekstart Then
@@ -464,7 +464,7 @@ Public Class StoredProcedures
 						End If
 
 
-						If DirectCast(dr.Item("businessdate"), Date).DayOfWeek = IIf(dayofweekstart > 0, dayofweekstart - 1, dayofweekstart - 1 + 6) And newweek Then
+						If DirectCast(dr.Item("businessdate"), Date).DayOfWeek = IIf(dayofweekstart > 0, dayofweekstart - 1, dayofweekstart - 1 + 7) And newweek Then
 							WIM = WIM + 1
 							newweek = False
 						ElseIf DirectCast(dr.Item("businessdate"), Date).DayOfWeek = dayofweekstart Then
@@ -649,7 +649,7 @@ Public Class StoredProcedures
 						If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt) = 0
 						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("ToDate")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt) += CType(dr.Item("ToDate"), Integer)
 
-						If CType(dr.Item("businessdate"), Date).DayOfWeek = IIf(dayofweekstart > 0, dayofweekstart - 1, dayofweekstart - 1 + 6) And newweek Then
+						If CType(dr.Item("businessdate"), Date).DayOfWeek = IIf(dayofweekstart > 0, dayofweekstart - 1, dayofweekstart - 1 + 7) And newweek Then
 							WIM = WIM + 1
 							newweek = False
 						ElseIf CType(dr.Item("businessdate"), Date).DayOfWeek = dayofweekstart Then
@@ -815,7 +815,7 @@ Public Class StoredProcedures
 							End If
 						End If
 
-						If CType(dr.Item("businessdate"), Date).DayOfWeek = IIf(dayofweekstart > 0, dayofweekstart - 1, dayofweekstart - 1 + 6) And newweek Then
+						If CType(dr.Item("businessdate"), Date).DayOfWeek = IIf(dayofweekstart > 0, dayofweekstart - 1, dayofweekstart - 1 + 7) And newweek Then
 							WIM = WIM + 1
 							newweek = False
 						ElseIf CType(dr.Item("businessdate"), Date).DayOfWeek = dayofweekstart Then
@@ -998,7 +998,7 @@ Public Class StoredProcedures
 						If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt) = 0
 						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("ToDate")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt) += CType(dr.Item("ToDate"), Integer)
 
-						If CType(dr.Item("businessdate"), Date).DayOfWeek = IIf(dayofweekstart > 0, dayofweekstart - 1, dayofweekstart - 1 + 6) And newweek Then
+						If CType(dr.Item("businessdate"), Date).DayOfWeek = IIf(dayofweekstart > 0, dayofweekstart - 1, dayofweekstart - 1 + 7) And newweek Then
 							WIM = WIM + 1
 							newweek = False
 						ElseIf CType(dr.Item("businessdate"), Date).DayOfWeek = dayofweekstart Then
@@ -1157,7 +1157,7 @@ Public Class StoredProcedures
 							End If
 						End If
 
-						If CType(dr.Item("businessdate"), Date).DayOfWeek = IIf(dayofweekstart > 0, dayofweekstart - 1, dayofweekstart - 1 + 6) And newweek Then
+						If CType(dr.Item("businessdate"), Date).DayOfWeek = IIf(dayofweekstart > 0, dayofweekstart - 1, dayofweekstart - 1 + 7) And newweek Then
 							WIM = WIM + 1
 							newweek = False
 						ElseIf CType(dr.Item("businessdate"), Date).DayOfWeek = dayofweekstart Then
@@ -1337,7 +1337,7 @@ Public Class StoredProcedures
 					If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt) = 0.0#
 					If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("ToDate")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt) += CType(dr.Item("ToDate"), Double)
 
-					If CType(dr.Item("businessdate"), Date).DayOfWeek = IIf(dayofweekstart > 0, dayofweekstart - 1, dayofweekstart - 1 + 6) And newweek Then
+					If CType(dr.Item("businessdate"), Date).DayOfWeek = IIf(dayofweekstart > 0, dayofweekstart - 1, dayofweekstart - 1 + 7) And newweek Then
 						WIM = WIM + 1
 						newweek = False
 					ElseIf CType(dr.Item("businessdate"), Date).DayOfWeek = dayofweekstart Then

@@ -7,7 +7,7 @@ Public Class ReportsTests
     ' 4/30/2027) and U3 (D2, R2, no comparable date); the portal names D1 North Side, R1 Northern.
     ' Elements (unit, day of March 2027, element: current, last year, to date): element 1 on the
     ' 1st U1 10,8,10  U2 20,5,20  U3 10,9,10, on the 2nd U1 30,4,45  U2 5,6,25  U3 30,5,40;
-    ' element 2 of U1 on the 1st 0,0,0, 2nd 3,1,3, 7th 4,2,7, 8th 6,3,13; U1 on the 1st also
+    ' element 2 of U1 on the 1st 0,0,0, 2nd 3,1,3, 7th 4,2,7, 8th 6,3,13, 13th 1,1,14, 14th 1,1,15; U1 on the 1st also
     ' element 17 (7,7,7) and 61 (100,100,100); U3 on the 2nd element 27 (2.5,1.25,2.5).
     ' 3/1/2027 is a Monday. SRC layout 1: 1 Sales (DetailID 10) and 2 Other (20, hidden), both
     ' reversed, 3 Total (adds ReportIDs 1,2), 4 Cost (30), 5 Profit (3 less 4), all as a percent of 3.
@@ -21,7 +21,8 @@ Public Class ReportsTests
         "('U1', '3/1/2027', 'Mon', 1, 1, 10, 8, 10), ('U2', '3/1/2027', 'Mon', 1, 1, 20, 5, 20), ('U3', '3/1/2027', 'Mon', 1, 1, 10, 9, 10), " &
         "('U1', '3/2/2027', 'Tue', 2, 1, 30, 4, 45), ('U2', '3/2/2027', 'Tue', 2, 1, 5, 6, 25), ('U3', '3/2/2027', 'Tue', 2, 1, 30, 5, 40), " &
         "('U1', '3/1/2027', 'Mon', 1, 2, 0, 0, 0), ('U1', '3/2/2027', 'Tue', 2, 2, 3, 1, 3), ('U1', '3/7/2027', 'Sun', 7, 2, 4, 2, 7), " &
-        "('U1', '3/8/2027', 'Mon', 8, 2, 6, 3, 13), ('U1', '3/1/2027', 'Mon', 1, 17, 7, 7, 7), ('U1', '3/1/2027', 'Mon', 1, 61, 100, 100, 100), " &
+        "('U1', '3/8/2027', 'Mon', 8, 2, 6, 3, 13), ('U1', '3/13/2027', 'Sat', 13, 2, 1, 1, 14), ('U1', '3/14/2027', 'Sun', 14, 2, 1, 1, 15), " &
+        "('U1', '3/1/2027', 'Mon', 1, 17, 7, 7, 7), ('U1', '3/1/2027', 'Mon', 1, 61, 100, 100, 100), " &
         "('U3', '3/2/2027', 'Tue', 2, 27, 2.5, 1.25, 2.5);" & vbLf &
         "INSERT INTO Portal.dbo.tblDistrict (District, DistrictName) VALUES ('D1', 'North Side'), ('D2', 'South Side');" & vbLf &
         "INSERT INTO Portal.dbo.tblRegion (Region, RegionName) VALUES ('R1', 'Northern'), ('R2', 'Southern');" & vbLf &
@@ -179,6 +180,8 @@ Public Class ReportsTests
         ' From Monday 3/1 a week ends on Sunday, so 3/8 is week 2; from Tuesday 3/2 it ends on Monday.
         Assert.Equal("1,1,1,2", Joined(Report("GetElementalReportWithoutUnits", 1, 8), "WIM"))
         Assert.Equal("1,1,1", Joined(Report("GetElementalReportWithoutUnitsX", 2, 8), "WIM"))
+        ' From Sunday 3/7 a week ends on Saturday, so 3/14 is week 2.
+        Assert.Equal("1,1,1,2", Joined(Report("GetElementalReportWithoutUnits", 7, 14), "WIM"))
     End Sub
 
     <Fact>
