@@ -234,7 +234,7 @@ Public Class RSInstall
         lblProgressAction.Update()
         System.Threading.Thread.Sleep(100)
         pb.Value = 90
-        Startup.UpdateConfigs(txtUpdateRepairInstallDirectory.Text)
+        Startup.UpdateRegistry(txtUpdateRepairInstallDirectory.Text)
 
         System.Threading.Thread.Sleep(100)
         lblProgressAction.Text = "Completed..."
@@ -265,6 +265,7 @@ Public Class RSInstall
     ''' finishes.
     ''' </summary>
     Private Sub Progress_NextButtonClick(ByVal sender As System.Object, ByVal e As ActiproSoftware.Wizard.WizardPageCancelEventArgs) Handles Progress.NextButtonClick
+        Call New RestartRS().RestartReportingServices(Startup.RSInstanceName)
         InstallWizard.SelectedPage = CompletedPage
         e.Cancel = True
     End Sub

@@ -219,7 +219,7 @@ Module Startup
     End Function
 
     Public Function DeleteRegistry()
-
+        DeleteRegValue(RegistryHive.CurrentUser, "SOFTWARE\Microsoft\Microsoft SQL Server\Services\ReportServer", "CyvoFenExtension")
     End Function
 
     Private Function GetRegValue(ByVal Hive As RegistryHive, ByVal Key As String, ByVal ValueName As String, Optional ByRef ErrInfo As String = "") As String
