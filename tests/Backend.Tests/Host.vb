@@ -1,5 +1,5 @@
-' Runs a report the way Reporting Services does (and examples/RunReport): through the
-' extension's DSXConnection, DSXCommand and DSXDataReader.
+' Runs a report the way Reporting Services does, through examples/RunReport's own host part:
+' the extension's DSXConnection, DSXCommand and DSXDataReader.
 Public Module Host
 
     Public Const FinancialsType As String = "CyvoFen.DataExtension.Financials.DSXConnection,CyvoFen.DataExtension.Financials"
@@ -8,21 +8,8 @@ Public Module Host
     ''' <summary>Runs one procedure and returns the reader's rows as a DataTable.</summary>
     Public Function Run(ByVal typeName As String, ByVal connectionString As String, ByVal user As String, ByVal password As String,
                         ByVal procedure As String, ParamArray parameters As String()) As System.Data.DataTable
-        Dim Connection As IDbConnection = CType(Activator.CreateInstance(Type.GetType(typeName, True)), IDbConnection)
-        Connection.ConnectionString = connectionString
-        Dim Extension As IDbConnectionExtension = CType(Connection, IDbConnectionExtension)
-        Extension.UserName = user
-        Extension.Password = password
-        Connection.Open()
-        Dim Command As IDbCommand = Connection.CreateCommand()
-        Command.CommandText = procedure
-        For Each Item As String In parameters
-            Dim Parameter As IDataParameter = Command.CreateParameter()
-            Parameter.ParameterName = Item.Substring(0, Item.IndexOf("="c))
-            Parameter.Value = Item.Substring(Item.IndexOf("="c) + 1)
-            Command.Parameters.Add(Parameter)
-        Next
-        Dim Reader As IDataReader = Command.ExecuteReader(CommandBehavior.SingleResult)
+        Dim Connection As IDbConnection = Global.RunReport.Connect(typeName, connectionString, user, password)
+        Dim Reader As IDataReader = Global.RunReport.Execute(Connection, procedure, parameters)
         Dim Table As New System.Data.DataTable
         For i As Integer = 0 To Reader.FieldCount - 1
             Table.Columns.Add(Reader.GetName(i), Reader.GetFieldType(i))
