@@ -82,6 +82,7 @@ Partial Public Class StoredProcedures
             sSQL = DoUnitReplacements(sSQL, IIf(Args.Contains("@REPORTTYPE"), Args("@REPORTTYPE"), ""), IIf(Args.Contains("@REPORTON"), Args("@REPORTON"), ""))
             Dim cmdPNLFormat As New SqlCommand(sSQL, Connection)
             cmdPNLFormat.CommandTimeout = 60
+            cmdPNLFormat.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
             Dim daPNLFormat As New SqlDataAdapter(cmdPNLFormat)
             daPNLFormat.Fill(dtPNLFormat)
 
@@ -90,6 +91,7 @@ Partial Public Class StoredProcedures
             sSQL = DoUnitReplacements(sSQL, IIf(Args.Contains("@REPORTTYPE"), Args("@REPORTTYPE"), ""), IIf(Args.Contains("@REPORTON"), Args("@REPORTON"), ""))
             Dim cmdBudget As New SqlCommand(sSQL, Connection)
             cmdBudget.CommandTimeout = 60
+            cmdBudget.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
             Dim daBudget As New SqlDataAdapter(cmdBudget)
             daBudget.Fill(dtBudget)
 
@@ -97,6 +99,7 @@ Partial Public Class StoredProcedures
             sSQL = DoUnitReplacements(sSQL, IIf(Args.Contains("@REPORTTYPE"), Args("@REPORTTYPE"), ""), IIf(Args.Contains("@REPORTON"), Args("@REPORTON"), ""))
             Dim cmdBudgetWTD As New SqlCommand(sSQL, Connection)
             cmdBudgetWTD.CommandTimeout = 60
+            cmdBudgetWTD.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
             Dim daBudgetWTD As New SqlDataAdapter(cmdBudgetWTD)
             daBudgetWTD.Fill(dtBudgetRangeWTD)
 
@@ -104,6 +107,7 @@ Partial Public Class StoredProcedures
             sSQL = DoUnitReplacements(sSQL, IIf(Args.Contains("@REPORTTYPE"), Args("@REPORTTYPE"), ""), IIf(Args.Contains("@REPORTON"), Args("@REPORTON"), ""))
             Dim cmdBudgetQTD As New SqlCommand(sSQL, Connection)
             cmdBudgetQTD.CommandTimeout = 60
+            cmdBudgetQTD.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
             Dim daBudgetQTD As New SqlDataAdapter(cmdBudgetQTD)
             daBudgetQTD.Fill(dtBudgetRangeQTD)
 
@@ -111,6 +115,7 @@ Partial Public Class StoredProcedures
             sSQL = DoUnitReplacements(sSQL, IIf(Args.Contains("@REPORTTYPE"), Args("@REPORTTYPE"), ""), IIf(Args.Contains("@REPORTON"), Args("@REPORTON"), ""))
             Dim cmdBudgetPTD As New SqlCommand(sSQL, Connection)
             cmdBudgetPTD.CommandTimeout = 60
+            cmdBudgetPTD.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
             Dim daBudgetPTD As New SqlDataAdapter(cmdBudgetPTD)
             daBudgetPTD.Fill(dtBudgetRangePTD)
 
@@ -118,6 +123,7 @@ Partial Public Class StoredProcedures
             sSQL = DoUnitReplacements(sSQL, IIf(Args.Contains("@REPORTTYPE"), Args("@REPORTTYPE"), ""), IIf(Args.Contains("@REPORTON"), Args("@REPORTON"), ""))
             Dim cmdBudgetYTD As New SqlCommand(sSQL, Connection)
             cmdBudgetYTD.CommandTimeout = 60
+            cmdBudgetYTD.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
             Dim daBudgetYTD As New SqlDataAdapter(cmdBudgetYTD)
             daBudgetYTD.Fill(dtBudgetRangeYTD)
 
@@ -125,6 +131,7 @@ Partial Public Class StoredProcedures
             sSQL = DoUnitReplacements(sSQL, IIf(Args.Contains("@REPORTTYPE"), Args("@REPORTTYPE"), ""), IIf(Args.Contains("@REPORTON"), Args("@REPORTON"), ""))
             Dim cmdDateRangeWTD As New SqlCommand(sSQL, Connection)
             cmdDateRangeWTD.CommandTimeout = 60
+            cmdDateRangeWTD.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
             Dim daDateRangeWTD As New SqlDataAdapter(cmdDateRangeWTD)
             daDateRangeWTD.Fill(dtDateRangeWTD)
 
@@ -132,6 +139,7 @@ Partial Public Class StoredProcedures
             sSQL = DoUnitReplacements(sSQL, IIf(Args.Contains("@REPORTTYPE"), Args("@REPORTTYPE"), ""), IIf(Args.Contains("@REPORTON"), Args("@REPORTON"), ""))
             Dim cmdDateRangeQTD As New SqlCommand(sSQL, Connection)
             cmdDateRangeQTD.CommandTimeout = 60
+            cmdDateRangeQTD.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
             Dim daDateRangeQTD As New SqlDataAdapter(cmdDateRangeQTD)
             daDateRangeQTD.Fill(dtDateRangeQTD)
 
@@ -139,6 +147,7 @@ Partial Public Class StoredProcedures
             sSQL = DoUnitReplacements(sSQL, IIf(Args.Contains("@REPORTTYPE"), Args("@REPORTTYPE"), ""), IIf(Args.Contains("@REPORTON"), Args("@REPORTON"), ""))
             Dim cmdDateRangePTD As New SqlCommand(sSQL, Connection)
             cmdDateRangePTD.CommandTimeout = 60
+            cmdDateRangePTD.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
             Dim daDateRangePTD As New SqlDataAdapter(cmdDateRangePTD)
             daDateRangePTD.Fill(dtDateRangePTD)
 
@@ -146,6 +155,7 @@ Partial Public Class StoredProcedures
             sSQL = DoUnitReplacements(sSQL, IIf(Args.Contains("@REPORTTYPE"), Args("@REPORTTYPE"), ""), IIf(Args.Contains("@REPORTON"), Args("@REPORTON"), ""))
             Dim cmdDateRangeYTD As New SqlCommand(sSQL, Connection)
             cmdDateRangeYTD.CommandTimeout = 60
+            cmdDateRangeYTD.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
             Dim daDateRangeYTD As New SqlDataAdapter(cmdDateRangeYTD)
             daDateRangeYTD.Fill(dtDateRangeYTD)
 

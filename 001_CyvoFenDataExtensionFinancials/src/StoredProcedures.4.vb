@@ -47,6 +47,7 @@ Partial Public Class StoredProcedures
                 Sql = DoUnitReplacements(Sql, CStr(IIf(Los.Contains("@REPORTTYPE"), CStr(Los("@REPORTTYPE")), "")), CStr(IIf(Los.Contains("@REPORTON"), CStr(Los("@REPORTON")), "")))
                 SqlCommand = New SqlCommand(Sql, Connection)
                 SqlCommand.CommandTimeout = 60
+                SqlCommand.Parameters.Add(New SqlParameter("@ReportOn", "" & Los("@REPORTON")))
                 Adapter = New SqlDataAdapter(SqlCommand)
                 Adapter.Fill(ReportTable)
 
@@ -55,6 +56,7 @@ Partial Public Class StoredProcedures
                 Sql = DoUnitReplacements(Sql, CStr(IIf(Los.Contains("@REPORTTYPE"), CStr(Los("@REPORTTYPE")), "")), CStr(IIf(Los.Contains("@REPORTON"), CStr(Los("@REPORTON")), "")))
                 SqlCommand = New SqlCommand(Sql, Connection)
                 SqlCommand.CommandTimeout = 60
+                SqlCommand.Parameters.Add(New SqlParameter("@ReportOn", "" & Los("@REPORTON")))
                 Adapter = New SqlDataAdapter(SqlCommand)
                 Adapter.Fill(EstimateTable)
 

@@ -72,6 +72,7 @@ Partial Public Class StoredProcedures
 
                 sqlCmd = New SqlClient.SqlCommand(sqlStr, Connection)
                 sqlCmd.CommandTimeout = 60
+                sqlCmd.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & args("@REPORTON")))
                 sqlDA = New SqlClient.SqlDataAdapter(sqlCmd)
                 sqlDA.Fill(dt1)
 
@@ -82,6 +83,7 @@ Partial Public Class StoredProcedures
 
                 sqlCmd = New SqlClient.SqlCommand(sql, Connection)
                 sqlCmd.CommandTimeout = 60
+                sqlCmd.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & args("@REPORTON")))
                 sqlDA = New SqlClient.SqlDataAdapter(sqlCmd)
                 sqlDA.Fill(dtWTD)
 
@@ -92,6 +94,7 @@ Partial Public Class StoredProcedures
 
                 sqlCmd = New SqlClient.SqlCommand(sql, Connection)
                 sqlCmd.CommandTimeout = 60
+                sqlCmd.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & args("@REPORTON")))
                 sqlDA = New SqlClient.SqlDataAdapter(sqlCmd)
                 sqlDA.Fill(dtLastYear)
 
@@ -102,6 +105,7 @@ Partial Public Class StoredProcedures
 
                 sqlCmd = New SqlClient.SqlCommand(sql, Connection)
                 sqlCmd.CommandTimeout = 60
+                sqlCmd.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & args("@REPORTON")))
                 sqlDA = New SqlClient.SqlDataAdapter(sqlCmd)
                 sqlDA.Fill(dtQTD)
 
@@ -112,6 +116,7 @@ Partial Public Class StoredProcedures
 
                 sqlCmd = New SqlClient.SqlCommand(sql, Connection)
                 sqlCmd.CommandTimeout = 60
+                sqlCmd.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & args("@REPORTON")))
                 sqlDA = New SqlClient.SqlDataAdapter(sqlCmd)
                 sqlDA.Fill(dtQTDLY)
 
@@ -122,6 +127,7 @@ Partial Public Class StoredProcedures
 
                 sqlCmd = New SqlClient.SqlCommand(sql, Connection)
                 sqlCmd.CommandTimeout = 60
+                sqlCmd.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & args("@REPORTON")))
                 sqlDA = New SqlClient.SqlDataAdapter(sqlCmd)
                 sqlDA.Fill(dtPTD)
 
@@ -132,6 +138,7 @@ Partial Public Class StoredProcedures
 
                 sqlCmd = New SqlClient.SqlCommand(sql, Connection)
                 sqlCmd.CommandTimeout = 60
+                sqlCmd.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & args("@REPORTON")))
                 sqlDA = New SqlClient.SqlDataAdapter(sqlCmd)
                 sqlDA.Fill(dtPTDLY)
 
@@ -142,6 +149,7 @@ Partial Public Class StoredProcedures
 
                 sqlCmd = New SqlClient.SqlCommand(sql, Connection)
                 sqlCmd.CommandTimeout = 60
+                sqlCmd.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & args("@REPORTON")))
                 sqlDA = New SqlClient.SqlDataAdapter(sqlCmd)
                 sqlDA.Fill(dtYTD)
 
@@ -152,6 +160,7 @@ Partial Public Class StoredProcedures
 
                 sqlCmd = New SqlClient.SqlCommand(sql, Connection)
                 sqlCmd.CommandTimeout = 60
+                sqlCmd.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & args("@REPORTON")))
                 sqlDA = New SqlClient.SqlDataAdapter(sqlCmd)
                 sqlDA.Fill(dtYTDLY)
 

@@ -52,6 +52,7 @@ Partial Public Class StoredProcedures
                 P1Where = DoUnitReplacements(P1Where, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
                 P1Command = New SqlCommand(P1Where, Connection)
                 P1Command.CommandTimeout = 60
+                P1Command.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
                 myAdapter = New SqlDataAdapter(P1Command)
                 myAdapter.Fill(ds)
 
@@ -59,6 +60,7 @@ Partial Public Class StoredProcedures
                 P1Where = DoUnitReplacements(P1Where, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
                 P1Command = New SqlCommand(P1Where, Connection)
                 P1Command.CommandTimeout = 60
+                P1Command.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
                 myAdapter = New SqlDataAdapter(P1Command)
                 myAdapter.Fill(BugDS)
 
@@ -67,6 +69,7 @@ Partial Public Class StoredProcedures
                 P1Where = DoUnitReplacements(P1Where, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
                 P1Command = New SqlCommand(P1Where, Connection)
                 P1Command.CommandTimeout = 60
+                P1Command.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
                 myAdapter = New SqlDataAdapter(P1Command)
                 myAdapter.Fill(dsW1)
                 'get date total for w2
@@ -74,6 +77,7 @@ Partial Public Class StoredProcedures
                 P1Where = DoUnitReplacements(P1Where, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
                 P1Command = New SqlCommand(P1Where, Connection)
                 P1Command.CommandTimeout = 60
+                P1Command.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
                 myAdapter = New SqlDataAdapter(P1Command)
                 myAdapter.Fill(dsW2)
                 'get date total for w3
@@ -81,6 +85,7 @@ Partial Public Class StoredProcedures
                 P1Where = DoUnitReplacements(P1Where, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
                 P1Command = New SqlCommand(P1Where, Connection)
                 P1Command.CommandTimeout = 60
+                P1Command.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
                 myAdapter = New SqlDataAdapter(P1Command)
                 myAdapter.Fill(dsW3)
                 'get date total for w4
@@ -88,6 +93,7 @@ Partial Public Class StoredProcedures
                 P1Where = DoUnitReplacements(P1Where, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
                 P1Command = New SqlCommand(P1Where, Connection)
                 P1Command.CommandTimeout = 60
+                P1Command.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
                 myAdapter = New SqlDataAdapter(P1Command)
                 myAdapter.Fill(dsW4)
                 'get date total for w5
@@ -95,6 +101,7 @@ Partial Public Class StoredProcedures
                 P1Where = DoUnitReplacements(P1Where, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
                 P1Command = New SqlCommand(P1Where, Connection)
                 P1Command.CommandTimeout = 60
+                P1Command.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
                 myAdapter = New SqlDataAdapter(P1Command)
                 myAdapter.Fill(dsW5)
                 'get date total for full time frame for running total
@@ -103,6 +110,7 @@ Partial Public Class StoredProcedures
                 P1Where = DoUnitReplacements(P1Where, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
                 P1Command = New SqlCommand(P1Where, Connection)
                 P1Command.CommandTimeout = 60
+                P1Command.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
                 myAdapter = New SqlDataAdapter(P1Command)
                 myAdapter.Fill(DateDS)
 

@@ -82,6 +82,7 @@ ByVal Params As DSXParameterCollection) As DataTable
                 QRY = DoUnitReplacements(QRY, IIf(ParamList.Contains("@REPORTTYPE"), CStr(ParamList("@REPORTTYPE")), ""), IIf(ParamList.Contains("@REPORTON"), CStr(ParamList("@REPORTON")), ""))
                 SQLCmd = New SqlCommand(QRY, Connection)
                 SQLCmd.CommandTimeout = 60
+                SQLCmd.Parameters.Add(New SqlParameter("@ReportOn", "" & ParamList("@REPORTON")))
                 SQLAdapter = New SqlDataAdapter(SQLCmd)
                 SQLAdapter.Fill(ReturnTable)
 
@@ -89,6 +90,7 @@ ByVal Params As DSXParameterCollection) As DataTable
                 QRY = DoUnitReplacements(QRY, IIf(ParamList.Contains("@REPORTTYPE"), CStr(ParamList("@REPORTTYPE")), ""), IIf(ParamList.Contains("@REPORTON"), CStr(ParamList("@REPORTON")), ""))
                 SQLCmd = New SqlCommand(QRY, Connection)
                 SQLCmd.CommandTimeout = 60
+                SQLCmd.Parameters.Add(New SqlParameter("@ReportOn", "" & ParamList("@REPORTON")))
                 SQLAdapter = New SqlDataAdapter(SQLCmd)
                 SQLAdapter.Fill(BudgetTable)
 
@@ -96,6 +98,7 @@ ByVal Params As DSXParameterCollection) As DataTable
                 QRY = DoUnitReplacements(QRY, IIf(ParamList.Contains("@REPORTTYPE"), CStr(ParamList("@REPORTTYPE")), ""), IIf(ParamList.Contains("@REPORTON"), CStr(ParamList("@REPORTON")), ""))
                 SQLCmd = New SqlCommand(QRY, Connection)
                 SQLCmd.CommandTimeout = 60
+                SQLCmd.Parameters.Add(New SqlParameter("@ReportOn", "" & ParamList("@REPORTON")))
                 SQLAdapter = New SqlDataAdapter(SQLCmd)
                 SQLAdapter.Fill(WeekOneTable)
 
@@ -103,6 +106,7 @@ ByVal Params As DSXParameterCollection) As DataTable
                 QRY = DoUnitReplacements(QRY, IIf(ParamList.Contains("@REPORTTYPE"), CStr(ParamList("@REPORTTYPE")), ""), IIf(ParamList.Contains("@REPORTON"), CStr(ParamList("@REPORTON")), ""))
                 SQLCmd = New SqlCommand(QRY, Connection)
                 SQLCmd.CommandTimeout = 60
+                SQLCmd.Parameters.Add(New SqlParameter("@ReportOn", "" & ParamList("@REPORTON")))
                 SQLAdapter = New SqlDataAdapter(SQLCmd)
                 SQLAdapter.Fill(WeekTwoTable)
 
@@ -110,6 +114,7 @@ ByVal Params As DSXParameterCollection) As DataTable
                 QRY = DoUnitReplacements(QRY, IIf(ParamList.Contains("@REPORTTYPE"), CStr(ParamList("@REPORTTYPE")), ""), IIf(ParamList.Contains("@REPORTON"), CStr(ParamList("@REPORTON")), ""))
                 SQLCmd = New SqlCommand(QRY, Connection)
                 SQLCmd.CommandTimeout = 60
+                SQLCmd.Parameters.Add(New SqlParameter("@ReportOn", "" & ParamList("@REPORTON")))
                 SQLAdapter = New SqlDataAdapter(SQLCmd)
                 SQLAdapter.Fill(WeekThreeTable)
 
@@ -117,6 +122,7 @@ ByVal Params As DSXParameterCollection) As DataTable
                 QRY = DoUnitReplacements(QRY, IIf(ParamList.Contains("@REPORTTYPE"), CStr(ParamList("@REPORTTYPE")), ""), IIf(ParamList.Contains("@REPORTON"), CStr(ParamList("@REPORTON")), ""))
                 SQLCmd = New SqlCommand(QRY, Connection)
                 SQLCmd.CommandTimeout = 60
+                SQLCmd.Parameters.Add(New SqlParameter("@ReportOn", "" & ParamList("@REPORTON")))
                 SQLAdapter = New SqlDataAdapter(SQLCmd)
                 SQLAdapter.Fill(WeekFourTable)
 
@@ -124,6 +130,7 @@ ByVal Params As DSXParameterCollection) As DataTable
                 QRY = DoUnitReplacements(QRY, IIf(ParamList.Contains("@REPORTTYPE"), CStr(ParamList("@REPORTTYPE")), ""), IIf(ParamList.Contains("@REPORTON"), CStr(ParamList("@REPORTON")), ""))
                 SQLCmd = New SqlCommand(QRY, Connection)
                 SQLCmd.CommandTimeout = 60
+                SQLCmd.Parameters.Add(New SqlParameter("@ReportOn", "" & ParamList("@REPORTON")))
                 SQLAdapter = New SqlDataAdapter(SQLCmd)
                 SQLAdapter.Fill(WeekFiveTable)
 
@@ -131,6 +138,7 @@ ByVal Params As DSXParameterCollection) As DataTable
                 QRY = DoUnitReplacements(QRY, IIf(ParamList.Contains("@REPORTTYPE"), CStr(ParamList("@REPORTTYPE")), ""), IIf(ParamList.Contains("@REPORTON"), CStr(ParamList("@REPORTON")), ""))
                 SQLCmd = New SqlCommand(QRY, Connection)
                 SQLCmd.CommandTimeout = 60
+                SQLCmd.Parameters.Add(New SqlParameter("@ReportOn", "" & ParamList("@REPORTON")))
                 SQLAdapter = New SqlDataAdapter(SQLCmd)
                 SQLAdapter.Fill(PTDTable)
 
@@ -139,6 +147,7 @@ ByVal Params As DSXParameterCollection) As DataTable
                 QRY = DoUnitReplacements(QRY, IIf(ParamList.Contains("@REPORTTYPE"), CStr(ParamList("@REPORTTYPE")), ""), IIf(ParamList.Contains("@REPORTON"), CStr(ParamList("@REPORTON")), ""))
                 SQLCmd = New SqlCommand(QRY, Connection)
                 SQLCmd.CommandTimeout = 60
+                SQLCmd.Parameters.Add(New SqlParameter("@ReportOn", "" & ParamList("@REPORTON")))
                 SQLAdapter = New SqlDataAdapter(SQLCmd)
                 SQLAdapter.Fill(LYPTDTable)
 

@@ -58,7 +58,8 @@ Partial Public Class StoredProcedures
 
     Private Function DoUnitReplacements(ByVal SQL As String, ByVal ReportType As String, ByVal ReportOn As String) As String
         '=========================================================================================
-        ' Purpose:      Performs replacement of #REGION#, #DISTRICT#, #UNIT# and #ALL# to actual values
+        ' Purpose:      Performs replacement of #REGION#, #DISTRICT#, #UNIT# and #ALL# to actual values;
+        '               the quoted one chosen becomes @ReportOn, the parameter its command carries
         '
         ' Parameters:   SQL         - Procedure code
         '               ReportType  - String with values "region", "district", or "unit"
@@ -76,19 +77,19 @@ Partial Public Class StoredProcedures
             Select Case ReportType.ToLower
                 Case "region"
                     If ReportOn <> "" Then
-                        Tmp = Tmp.Replace("#REGION#", ReportOn).Replace("#DISTRICT#", "").Replace("#UNIT#", "").Replace("#ALL#", 0)
+                        Tmp = Tmp.Replace("'#REGION#'", "@ReportOn").Replace("#DISTRICT#", "").Replace("#UNIT#", "").Replace("#ALL#", 0)
                     Else
                         Tmp = Tmp.Replace("#REGION#", "").Replace("#DISTRICT#", "").Replace("#UNIT#", "").Replace("#ALL#", 1)
                     End If
                 Case "district"
                     If ReportOn <> "" Then
-                        Tmp = Tmp.Replace("#REGION#", "").Replace("#DISTRICT#", ReportOn).Replace("#UNIT#", "").Replace("#ALL#", 0)
+                        Tmp = Tmp.Replace("#REGION#", "").Replace("'#DISTRICT#'", "@ReportOn").Replace("#UNIT#", "").Replace("#ALL#", 0)
                     Else
                         Tmp = Tmp.Replace("#REGION#", "").Replace("#DISTRICT#", "").Replace("#UNIT#", "").Replace("#ALL#", 1)
                     End If
                 Case "unit"
                     If ReportOn <> "" Then
-                        Tmp = Tmp.Replace("#REGION#", "").Replace("#DISTRICT#", "").Replace("#UNIT#", ReportOn).Replace("#ALL#", 0)
+                        Tmp = Tmp.Replace("#REGION#", "").Replace("#DISTRICT#", "").Replace("'#UNIT#'", "@ReportOn").Replace("#ALL#", 0)
                     Else
                         Tmp = Tmp.Replace("#REGION#", "").Replace("#DISTRICT#", "").Replace("#UNIT#", "").Replace("#ALL#", 1)
                     End If

@@ -85,24 +85,28 @@ Partial Public Class StoredProcedures
                 strSQL = DoUnitReplacements(strSQL, IIf(slArgs.Contains("@REPORTTYPE"), CStr(slArgs("@REPORTTYPE")), ""), IIf(slArgs.Contains("@REPORTON"), CStr(slArgs("@REPORTON")), ""))
                 da = New SqlClient.SqlDataAdapter(New SqlClient.SqlCommand(strSQL, Connection))
                 da.SelectCommand.CommandTimeout = 60
+                da.SelectCommand.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & slArgs("@REPORTON")))
                 da.Fill(dtFinal)
 
                 strSQL = strRDLE4_BudgetSQL.Replace("#FISCALYEAR#", dtFiscal.Rows(0).Item("FiscalYear")).Replace("#FISCALPERIOD#", dtFiscal.Rows(0).Item("FiscalPeriod"))
                 strSQL = DoUnitReplacements(strSQL, IIf(slArgs.Contains("@REPORTTYPE"), CStr(slArgs("@REPORTTYPE")), ""), IIf(slArgs.Contains("@REPORTON"), CStr(slArgs("@REPORTON")), ""))
                 da = New SqlClient.SqlDataAdapter(New SqlClient.SqlCommand(strSQL, Connection))
                 da.SelectCommand.CommandTimeout = 60
+                da.SelectCommand.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & slArgs("@REPORTON")))
                 da.Fill(dtBudget)
 
                 strSQL = strRDLE4_DateRangeSQL.Replace("#STARTDATE#", CDate(dtFiscal.Rows(0).Item("FirstDayOfWeek")).ToShortDateString).Replace("#ENDDATE#", CDate(dtFiscal.Rows(0).Item("DateToProc")).ToShortDateString)
                 strSQL = DoUnitReplacements(strSQL, IIf(slArgs.Contains("@REPORTTYPE"), CStr(slArgs("@REPORTTYPE")), ""), IIf(slArgs.Contains("@REPORTON"), CStr(slArgs("@REPORTON")), ""))
                 da = New SqlClient.SqlDataAdapter(New SqlClient.SqlCommand(strSQL, Connection))
                 da.SelectCommand.CommandTimeout = 60
+                da.SelectCommand.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & slArgs("@REPORTON")))
                 da.Fill(dtWTD)
 
                 strSQL = strRDLE4_DateRangeSQL.Replace("#STARTDATE#", CDate(dtFiscal.Rows(0).Item("FirstDayOfPeriod")).ToShortDateString).Replace("#ENDDATE#", CDate(dtFiscal.Rows(0).Item("DateToProc")).ToShortDateString)
                 strSQL = DoUnitReplacements(strSQL, IIf(slArgs.Contains("@REPORTTYPE"), CStr(slArgs("@REPORTTYPE")), ""), IIf(slArgs.Contains("@REPORTON"), CStr(slArgs("@REPORTON")), ""))
                 da = New SqlClient.SqlDataAdapter(New SqlClient.SqlCommand(strSQL, Connection))
                 da.SelectCommand.CommandTimeout = 60
+                da.SelectCommand.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & slArgs("@REPORTON")))
                 da.Fill(dtPTD)
 
                 If Not CDate(dtFiscal.Rows(0).Item("DateToProcLY")) = CDate("1/1/1900") Then
@@ -110,6 +114,7 @@ Partial Public Class StoredProcedures
                     strSQL = DoUnitReplacements(strSQL, IIf(slArgs.Contains("@REPORTTYPE"), CStr(slArgs("@REPORTTYPE")), ""), IIf(slArgs.Contains("@REPORTON"), CStr(slArgs("@REPORTON")), ""))
                     da = New SqlClient.SqlDataAdapter(New SqlClient.SqlCommand(strSQL, Connection))
                     da.SelectCommand.CommandTimeout = 60
+                    da.SelectCommand.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & slArgs("@REPORTON")))
                     da.Fill(dtLYPTD)
                 End If
 

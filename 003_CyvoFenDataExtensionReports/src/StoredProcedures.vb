@@ -167,6 +167,7 @@ Public Class StoredProcedures
 					cmdtext = cmdtext.Replace("#ELEMENTID#", reportelements)
 					Dim sqlCommand1 As SqlClient.SqlCommand = New SqlClient.SqlCommand(cmdtext, Connection)
 					sqlCommand1.CommandTimeout = 900
+					sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 					Dim sqlDA1 As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter(sqlCommand1)
 					sqlDA1.Fill(dt)
 
@@ -357,6 +358,7 @@ Public Class StoredProcedures
 			cmdtext = cmdtext.Replace("#ELEMENTID#", String.Format("'{0}'", String.Join("','", elements)))
 			Dim sqlCommand1 As SqlClient.SqlCommand = New SqlClient.SqlCommand(cmdtext, Connection)
 			sqlCommand1.CommandTimeout = 900
+			sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 			Dim sqlDA1 As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter(sqlCommand1)
 			sqlDA1.Fill(dt)
 
@@ -581,6 +583,7 @@ Public Class StoredProcedures
 
 				sqlCommand1 = New SqlClient.SqlCommand(strSQL, Connection)
 				sqlCommand1.CommandTimeout = 900
+				sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 				sqlDA1 = New SqlClient.SqlDataAdapter(sqlCommand1)
 				sqlDA1.Fill(dt)
 
@@ -714,6 +717,7 @@ Public Class StoredProcedures
 
 				sqlCommand1 = New SqlClient.SqlCommand(strSQL, Connection)
 				sqlCommand1.CommandTimeout = 900
+				sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 				sqlDA1 = New SqlClient.SqlDataAdapter(sqlCommand1)
 				sqlDA1.Fill(dt)
 
@@ -932,6 +936,7 @@ Public Class StoredProcedures
 
 				sqlCommand1 = New SqlClient.SqlCommand(strSQL, Connection)
 				sqlCommand1.CommandTimeout = 900
+				sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 				sqlDA1 = New SqlClient.SqlDataAdapter(sqlCommand1)
 				sqlDA1.Fill(dt)
 
@@ -1061,6 +1066,7 @@ Public Class StoredProcedures
 				strSQL = DoUnitReplacements(strSQL, IIf(Args.Contains("@REPORTTYPE"), CType(Args("@REPORTTYPE"), String), ""), IIf(Args.Contains("@REPORTON"), CType(Args("@REPORTON"), String), ""))
 
 				sqlDA1 = New SqlClient.SqlDataAdapter(strSQL, Connection)
+				sqlDA1.SelectCommand.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 				sqlDA1.Fill(dt)
 
 				Connection.Close()
@@ -1272,6 +1278,7 @@ Public Class StoredProcedures
 
 				sqlCommand1 = New SqlClient.SqlCommand(strSQL, Connection)
 				sqlCommand1.CommandTimeout = 900
+				sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 				sqlDA1 = New SqlClient.SqlDataAdapter(sqlCommand1)
 				sqlDA1.Fill(dt)
 
@@ -1415,6 +1422,7 @@ Public Class StoredProcedures
 				cmd = DoUnitReplacements(cmd, IIf(Args.Contains("@REPORTTYPE"), CType(Args("@REPORTTYPE"), String), ""), IIf(Args.Contains("@REPORTON"), CType(Args("@REPORTON"), String), ""))
 				Dim sqlCommand1 As SqlClient.SqlCommand = New SqlClient.SqlCommand(cmd, Connection)
 				sqlCommand1.CommandTimeout = 900
+				sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 				Dim sqlDA1 As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter(sqlCommand1)
 				sqlDA1.Fill(dtD)
 
@@ -1424,6 +1432,7 @@ Public Class StoredProcedures
 
 				sqlCommand1 = New SqlClient.SqlCommand(cmd, Connection)
 				sqlCommand1.CommandTimeout = 900
+				sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 				sqlDA1 = New SqlClient.SqlDataAdapter(sqlCommand1)
 				sqlDA1.Fill(dtB)
 
@@ -1433,6 +1442,7 @@ Public Class StoredProcedures
 
 				sqlCommand1 = New SqlClient.SqlCommand(cmd, Connection)
 				sqlCommand1.CommandTimeout = 900
+				sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 				sqlDA1 = New SqlClient.SqlDataAdapter(sqlCommand1)
 				sqlDA1.Fill(dtL)
 
@@ -1442,6 +1452,7 @@ Public Class StoredProcedures
 
 				sqlCommand1 = New SqlClient.SqlCommand(cmd, Connection)
 				sqlCommand1.CommandTimeout = 900
+				sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 				sqlDA1 = New SqlClient.SqlDataAdapter(sqlCommand1)
 				sqlDA1.Fill(dtLYPER)
 
@@ -1452,6 +1463,7 @@ Public Class StoredProcedures
 
 					sqlCommand1 = New SqlClient.SqlCommand(cmd, Connection)
 					sqlCommand1.CommandTimeout = 900
+					sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 					sqlDA1 = New SqlClient.SqlDataAdapter(sqlCommand1)
 					sqlDA1.Fill(dtLY)
 				End If
@@ -1680,6 +1692,7 @@ Public Class StoredProcedures
 				cmd = DoUnitReplacements(cmd, IIf(Args.Contains("@REPORTTYPE"), CType(Args("@REPORTTYPE"), String), ""), IIf(Args.Contains("@REPORTON"), CType(Args("@REPORTON"), String), ""))
 				Dim sqlCommand1 As SqlClient.SqlCommand = New SqlClient.SqlCommand(cmd, Connection)
 				sqlCommand1.CommandTimeout = 900
+				sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 				Dim sqlDA1 As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter(sqlCommand1)
 				sqlDA1.Fill(dtD)
 
@@ -1689,6 +1702,7 @@ Public Class StoredProcedures
 
 				sqlCommand1 = New SqlClient.SqlCommand(cmd, Connection)
 				sqlCommand1.CommandTimeout = 900
+				sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 				sqlDA1 = New SqlClient.SqlDataAdapter(sqlCommand1)
 				sqlDA1.Fill(dtLYPER)
 
@@ -1699,6 +1713,7 @@ Public Class StoredProcedures
 
 					sqlCommand1 = New SqlClient.SqlCommand(cmd, Connection)
 					sqlCommand1.CommandTimeout = 900
+					sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 					sqlDA1 = New SqlClient.SqlDataAdapter(sqlCommand1)
 					sqlDA1.Fill(dtLY)
 
@@ -1708,6 +1723,7 @@ Public Class StoredProcedures
 
 					sqlCommand1 = New SqlClient.SqlCommand(cmd, Connection)
 					sqlCommand1.CommandTimeout = 900
+					sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 					sqlDA1 = New SqlClient.SqlDataAdapter(sqlCommand1)
 					sqlDA1.Fill(dtL)
 				End If
@@ -1932,20 +1948,20 @@ Public Class StoredProcedures
 			Select Case ReportType.ToLower
 				Case "region"
 					If ReportOn <> "" Then
-						CurrentSQL = CurrentSQL.Replace("#REGION#", ReportOn).Replace("#DISTRICT#", "").Replace("#UNIT#", "").Replace("#ALL#", 0)
+						CurrentSQL = CurrentSQL.Replace("'#REGION#'", "@ReportOn").Replace("#DISTRICT#", "").Replace("#UNIT#", "").Replace("#ALL#", 0)
 					Else
 						CurrentSQL = CurrentSQL.Replace("#REGION#", "").Replace("#DISTRICT#", "").Replace("#UNIT#", "").Replace("#ALL#", 1)
 					End If
 				Case "district"
 					If ReportOn <> "" Then
-						CurrentSQL = CurrentSQL.Replace("#REGION#", "").Replace("#DISTRICT#", ReportOn).Replace("#UNIT#", "").Replace("#ALL#", 0)
+						CurrentSQL = CurrentSQL.Replace("#REGION#", "").Replace("'#DISTRICT#'", "@ReportOn").Replace("#UNIT#", "").Replace("#ALL#", 0)
 					Else
 						CurrentSQL = CurrentSQL.Replace("#REGION#", "").Replace("#DISTRICT#", "").Replace("#UNIT#", "").Replace("#ALL#", 1)
 
 					End If
 				Case "unit"
 					If ReportOn <> "" Then
-						CurrentSQL = CurrentSQL.Replace("#REGION#", "").Replace("#DISTRICT#", "").Replace("#UNIT#", ReportOn).Replace("#ALL#", 0)
+						CurrentSQL = CurrentSQL.Replace("#REGION#", "").Replace("#DISTRICT#", "").Replace("'#UNIT#'", "@ReportOn").Replace("#ALL#", 0)
 					Else
 						CurrentSQL = CurrentSQL.Replace("#REGION#", "").Replace("#DISTRICT#", "").Replace("#UNIT#", "").Replace("#ALL#", 1)
 					End If

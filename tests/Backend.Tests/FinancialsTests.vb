@@ -224,16 +224,18 @@ Public Class FinancialsTests
         Assert.Equal(TotalSales, String.Join(",", Sales))
     End Sub
 
-    ' A fourth unit with an empty district and region must come in only when no unit is chosen.
+    ' A fourth unit with an empty district and region must come in only when no unit is chosen; a
+    ' fifth, in district St John's, when no unit or its district is.
     <Theory>
-    <InlineData("all", "", 7020.5)>
+    <InlineData("all", "", 12020.5)>
     <InlineData("region", "R1", 620.5)>
     <InlineData("district", "D2", 400)>
     <InlineData("unit", "U2", 300)>
-    <InlineData("unit", "", 7020.5)>
+    <InlineData("unit", "", 12020.5)>
+    <InlineData("district", "St John's", 5000)>
     Public Sub UnitFilterPlaceholdersChooseTheUnits(ByVal Type As String, ByVal ReportOn As String, ByVal Sales As Double)
-        Using Server As New StandIn(Data, "INSERT INTO dbo.Dim_Unit (Unit_Number, Unit_District, Unit_Region) VALUES ('U4', '', '');" &
-                                          "INSERT INTO dbo.tblGLDaily (Unit_Number, BusinessDate, DetailID, Amount) VALUES ('U4', '3/16/2027', 10, -6000);")
+        Using Server As New StandIn(Data, "INSERT INTO dbo.Dim_Unit (Unit_Number, Unit_District, Unit_Region) VALUES ('U4', '', ''), ('U5', 'St John''s', '');" &
+                                          "INSERT INTO dbo.tblGLDaily (Unit_Number, BusinessDate, DetailID, Amount) VALUES ('U4', '3/16/2027', 10, -6000), ('U5', '3/16/2027', 10, -5000);")
             Figures(Report(Server, "GetPNLReport", "@REPORTTYPE=" & Type, "@REPORTON=" & ReportOn), 1, "DateTotal", Sales)
         End Using
     End Sub

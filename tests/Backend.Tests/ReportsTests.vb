@@ -108,6 +108,7 @@ Public Class ReportsTests
         Assert.Equal(2, Table.Rows.Count)
         Assert.Equal("30,13,30,7,7,7", Values(RowOf(Table, 1), "E1,LY1,MTD1,E17,LY17,MTD17"))
         Assert.Equal("35,10,70,3", Values(RowOf(Table, 2), "E1,LY1,MTD1,E2"))
+        Assert.Equal(0, Report("GetElementalReportWithoutUnits60", 1, 2, "@REPORTTYPE=region", "@REPORTON=St John's").Rows.Count)
     End Sub
 
     <Fact>
