@@ -60,12 +60,11 @@ Partial Public Class StoredProcedures
         If Args("@STARTDATE") = "" Then
             If Not Args.Contains("@STARTDATE") Then
                 Args.Add("@STARTDATE", Now.ToShortDateString.ToString)
-                Args.Add("@ENDDATE", Now.ToShortDateString.ToString)
             Else
                 Args("@STARTDATE") = Now.ToShortDateString.ToString
-                Args("@ENDDATE") = Now.ToShortDateString.ToString
             End If
         End If
+        If Args("@ENDDATE") = "" Then Args("@ENDDATE") = Args("@STARTDATE")
 
         sSQL = ""
 

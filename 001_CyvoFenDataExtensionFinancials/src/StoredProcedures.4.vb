@@ -26,12 +26,11 @@ Partial Public Class StoredProcedures
             If Los("@STARTDATE") = "" Then
                 If Not Los.Contains("@STARTDATE") Then
                     Los.Add("@STARTDATE", Now.ToShortDateString.ToString)
-                    Los.Add("@ENDDATE", Now.ToShortDateString.ToString)
                 Else
                     Los("@STARTDATE") = Now.ToShortDateString.ToString
-                    Los("@ENDDATE") = Now.ToShortDateString.ToString
                 End If
             End If
+            If Los("@ENDDATE") = "" Then Los("@ENDDATE") = Los("@STARTDATE")
 
             Sql = ""
             Try

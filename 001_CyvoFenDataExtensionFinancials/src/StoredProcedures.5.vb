@@ -44,12 +44,11 @@ Partial Public Class StoredProcedures
             If args("@STARTDATE") = "" Then
                 If Not (args.Contains("@STARTDATE")) Then
                     args.Add("@STARTDATE", Now.ToShortDateString.ToString)
-                    args.Add("@ENDDATE", Now.ToShortDateString.ToString)
                 Else
                     args("@STARTDATE") = Now.ToShortDateString.ToString
-                    args("@ENDDATE") = Now.ToShortDateString.ToString
                 End If
             End If
+            If args("@ENDDATE") = "" Then args("@ENDDATE") = args("@STARTDATE")
 
             'Get correct range of data period ids.
             Dim sql As String = ""

@@ -59,12 +59,11 @@ ByVal Params As DSXParameterCollection) As DataTable
             If ParamList("@STARTDATE") = "" Then
                 If ParamList.Contains("@STARTDATE") = False Then
                     ParamList.Add("@STARTDATE", Now.ToShortDateString.ToString)
-                    ParamList.Add("@ENDDATE", Now.ToShortDateString.ToString)
                 Else
                     ParamList("@STARTDATE") = Now.ToShortDateString.ToString
-                    ParamList("@ENDDATE") = Now.ToShortDateString.ToString
                 End If
             End If
+            If ParamList("@ENDDATE") = "" Then ParamList("@ENDDATE") = ParamList("@STARTDATE")
             If ParamList.Contains("@INCLUDEMIDPERIOD") Then
                 If ParamList("@INCLUDEMIDPERIOD") = 1 Then IncludeMidPeriod = True
             End If

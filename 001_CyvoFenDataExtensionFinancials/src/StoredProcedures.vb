@@ -64,13 +64,12 @@ Partial Public Class StoredProcedures
             If slArgs("@STARTDATE") = "" Then
                 If Not slArgs.Contains("@STARTDATE") Then
                     slArgs.Add("@STARTDATE", Now.ToShortDateString.ToString)
-                    slArgs.Add("@ENDDATE", Now.ToShortDateString.ToString)
                 Else
                     slArgs("@STARTDATE") = Now.ToShortDateString.ToString
-                    slArgs("@ENDDATE") = Now.ToShortDateString.ToString
                 End If
 
             End If
+            If slArgs("@ENDDATE") = "" Then slArgs("@ENDDATE") = slArgs("@STARTDATE")
 
             Dim strSQL As String = ""
 

@@ -121,12 +121,11 @@ Public Class StoredProcedures
 				If Args("@STARTDATE") = "" Then
 					If Not Args.Contains("@STARTDATE") Then
 						Args.Add("@STARTDATE", Now.ToShortDateString.ToString())
-						Args.Add("@ENDDATE", Now.ToShortDateString.ToString())
 					Else
 						Args("@STARTDATE") = Now.ToShortDateString.ToString()
-						Args("@ENDDATE") = Now.ToShortDateString.ToString()
 					End If
 				End If
+				If Args("@ENDDATE") = "" Then Args("@ENDDATE") = Args("@STARTDATE")
 
 				If Not Args.Contains("@REPORTON") Then
 					Args.Add("@REPORTON", "ALL")
@@ -557,12 +556,11 @@ Public Class StoredProcedures
 			If Args("@STARTDATE") = "" Then
 				If Not Args.Contains("@STARTDATE") Then
 					Args.Add("@STARTDATE", Now.ToShortDateString.ToString())
-					Args.Add("@ENDDATE", Now.ToShortDateString.ToString())
 				Else
 					Args("@STARTDATE") = Now.ToShortDateString.ToString()
-					Args("@ENDDATE") = Now.ToShortDateString.ToString()
 				End If
 			End If
+			If Args("@ENDDATE") = "" Then Args("@ENDDATE") = Args("@STARTDATE")
 
 			If Not Args.Contains("@REPORTON") Then
 				Args.Add("@REPORTON", "ALL")
@@ -691,12 +689,11 @@ Public Class StoredProcedures
 			If Args("@STARTDATE") = "" Then
 				If Not Args.Contains("@STARTDATE") Then
 					Args.Add("@STARTDATE", Now.ToShortDateString)
-					Args.Add("@ENDDATE", Now.ToShortDateString)
 				Else
 					Args("@STARTDATE") = Now.ToShortDateString
-					Args("@ENDDATE") = Now.ToShortDateString
 				End If
 			End If
+			If Args("@ENDDATE") = "" Then Args("@ENDDATE") = Args("@STARTDATE")
 
 			If Not Args.Contains("@REPORTON") Then
 				Args.Add("@REPORTON", "ALL")
@@ -910,12 +907,11 @@ Public Class StoredProcedures
 			If Args("@STARTDATE") = "" Then
 				If Not Args.Contains("@STARTDATE") Then
 					Args.Add("@STARTDATE", Now.ToShortDateString.ToString())
-					Args.Add("@ENDDATE", Now.ToShortDateString.ToString())
 				Else
 					Args("@STARTDATE") = Now.ToShortDateString.ToString()
-					Args("@ENDDATE") = Now.ToShortDateString.ToString()
 				End If
 			End If
+			If Args("@ENDDATE") = "" Then Args("@ENDDATE") = Args("@STARTDATE")
 
 			If Not Args.Contains("@REPORTON") Then
 				Args.Add("@REPORTON", "ALL")
@@ -1042,12 +1038,11 @@ Public Class StoredProcedures
 			If Args("@STARTDATE") = "" Then
 				If Not Args.Contains("@STARTDATE") Then
 					Args.Add("@STARTDATE", Now.ToShortDateString.ToString())
-					Args.Add("@ENDDATE", Now.ToShortDateString.ToString())
 				Else
 					Args("@STARTDATE") = Now.ToShortDateString.ToString()
-					Args("@ENDDATE") = Now.ToShortDateString.ToString()
 				End If
 			End If
+			If Args("@ENDDATE") = "" Then Args("@ENDDATE") = Args("@STARTDATE")
 
 			If Not Args.Contains("@REPORTON") Then
 				Args.Add("@REPORTON", "ALL")
@@ -1252,12 +1247,11 @@ Public Class StoredProcedures
 			If Args("@STARTDATE") = "" Then
 				If Not Args.Contains("@STARTDATE") Then
 					Args.Add("@STARTDATE", Now.ToShortDateString.ToString())
-					Args.Add("@ENDDATE", Now.ToShortDateString.ToString())
 				Else
 					Args("@STARTDATE") = Now.ToShortDateString.ToString()
-					Args("@ENDDATE") = Now.ToShortDateString.ToString()
 				End If
 			End If
+			If Args("@ENDDATE") = "" Then Args("@ENDDATE") = Args("@STARTDATE")
 
 			If Not Args.Contains("@REPORTON") Then
 				Args.Add("@REPORTON", "ALL")
@@ -1395,12 +1389,11 @@ Public Class StoredProcedures
 			If Args("@STARTDATE") = "" Then
 				If Not Args.Contains("@STARTDATE") Then
 					Args.Add("@STARTDATE", Now.ToShortDateString.ToString())
-					Args.Add("@ENDDATE", Now.ToShortDateString.ToString())
 				Else
 					Args("@STARTDATE") = Now.ToShortDateString.ToString()
-					Args("@ENDDATE") = Now.ToShortDateString.ToString()
 				End If
 			End If
+			If Args("@ENDDATE") = "" Then Args("@ENDDATE") = Args("@STARTDATE")
 
 			Dim today As String
 			today = ""
@@ -1664,12 +1657,11 @@ Public Class StoredProcedures
 			If Args("@STARTDATE") = "" Then
 				If Not Args.Contains("@STARTDATE") Then
 					Args.Add("@STARTDATE", Now.ToShortDateString.ToString())
-					Args.Add("@ENDDATE", Now.ToShortDateString.ToString())
 				Else
 					Args("@STARTDATE") = Now.ToShortDateString.ToString()
-					Args("@ENDDATE") = Now.ToShortDateString.ToString()
 				End If
 			End If
+			If Args("@ENDDATE") = "" Then Args("@ENDDATE") = Args("@STARTDATE")
 
 			Dim today As String
 			today = ""

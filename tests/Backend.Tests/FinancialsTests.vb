@@ -240,7 +240,8 @@ Public Class FinancialsTests
         End Using
     End Sub
 
-    ' An empty @STARTDATE reports today alone; today has no last year (1/1/1900).
+    ' An empty @STARTDATE reports today alone; today has no last year (1/1/1900). A missing start is
+    ' today too, up to the end given.
     <Theory>
     <MemberData(NameOf(Reports))>
     Public Sub EmptyStartDateReportsToday(ByVal Procedure As String)
@@ -250,6 +251,7 @@ Public Class FinancialsTests
                                           "INSERT INTO dbo.tblGLDaily (Unit_Number, BusinessDate, DetailID, Amount) VALUES ('U1', " & Today & ", 10, -12.5);")
             Dim Table = Run(FinancialsType, Server.ConnectionString, StandIn.User, StandIn.Password, Procedure, "@STARTDATE=", "@REPORTTYPE=unit", "@REPORTON=U1")
             Figures(Table, 1, "DateTotal", 12.5)
+            Figures(Run(FinancialsType, Server.ConnectionString, StandIn.User, StandIn.Password, Procedure, "@ENDDATE=" & Date.Today.ToShortDateString(), "@REPORTTYPE=unit", "@REPORTON=U1"), 1, "DateTotal", 12.5)
         End Using
     End Sub
 
