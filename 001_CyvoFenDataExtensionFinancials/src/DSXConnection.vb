@@ -108,8 +108,10 @@ Public Class DSXConnection
 #End Region
 
     Friend Function GetExtendedConnectionInfo() As String
-        Return "uid=" + m_UserName + ";" + _
-               "pwd=" + m_Password + ";"
+        Dim Info As New SqlConnectionStringBuilder
+        Info.UserID = m_UserName
+        Info.Password = m_Password
+        Return Info.ConnectionString + ";"
     End Function
 
 End Class

@@ -22,7 +22,7 @@ Public Class DSXParameterCollection
             If Not Me.Contains(value.ParameterName) Then
                 MyBase.Add(value.ParameterName, value.Value)
             Else
-                MyBase.Item(value.ParameterName) = value
+                MyBase.Item(value.ParameterName) = value.Value
             End If
 
         Catch ex As Exception

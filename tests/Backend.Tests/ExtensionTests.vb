@@ -14,6 +14,8 @@ Public Class ExtensionTests
         Assert.Equal(4, Table.Rows(3)(1))
         Assert.Equal("y", Table.Rows(4)(0))
         Assert.Equal(5, Table.Rows(4)(1))
+        ' Credentials go into the connection string as values, whatever characters they hold.
+        Assert.Equal(3, Run(typeName, "", "some;one", "pass;word", "TestMethod").Rows.Count)
     End Sub
 
     <Theory>
