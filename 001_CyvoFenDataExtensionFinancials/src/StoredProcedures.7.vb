@@ -348,6 +348,13 @@ ByVal Params As DSXParameterCollection) As DataTable
                 ReturnTable.Columns.Add("LYPTDPerc", GetType(Double))
                 k = 0
                 For Each dr In ReturnTable.Rows
+                    If IncludeMidPeriod = True Then
+                        If FiscalTable.Rows(0)("WeekInPeriod") > 2 Then
+                            ReturnTable.Rows(k)("MidPeriod") = ReturnTable.Rows(k)("W1") + ReturnTable.Rows(k)("W2")
+                        Else
+                            ReturnTable.Rows(k)("MidPeriod") = ReturnTable.Rows(k)("PTD")
+                        End If
+                    End If
                     If dr("PercDivReportID") <> 0 Then
                         If ReturnTable.Select("ReportID=" & dr("PercDivReportID")).Length > 0 Then
                             If ReturnTable.Select("ReportID=" & dr("PercDivReportID"))(0)("DateTotal") <> 0 Then
@@ -399,11 +406,6 @@ ByVal Params As DSXParameterCollection) As DataTable
                             End If
 
                             If IncludeMidPeriod = True Then
-                                If FiscalTable.Rows(0)("WeekInPeriod") > 2 Then
-                                    ReturnTable.Rows(k)("MidPeriod") = ReturnTable.Rows(k)("W1") + ReturnTable.Rows(k)("W2")
-                                Else
-                                    ReturnTable.Rows(k)("MidPeriod") = ReturnTable.Rows(k)("PTD")
-                                End If
                                 If (ReturnTable.Select("ReportID=" & dr("PercDivReportID"))(0)("W1") + ReturnTable.Select("ReportID=" & dr("PercDivReportID"))(0)("W2")) <> 0 Then
                                     ReturnTable.Rows(k)("MidPeriodPerc") = (ReturnTable.Rows(k)("W1") + ReturnTable.Rows(k)("W2")) / (ReturnTable.Select("ReportID=" & dr("PercDivReportID"))(0)("W1") + ReturnTable.Select("ReportID=" & dr("PercDivReportID"))(0)("W2"))
                                 Else
@@ -434,6 +436,7 @@ ByVal Params As DSXParameterCollection) As DataTable
                         ReturnTable.Rows(k)("W4Perc") = 0.0
                         ReturnTable.Rows(k)("W5Perc") = 0.0
                         If IncludeMidPeriod = True Then
+                            ReturnTable.Rows(k)("MidPeriodPerc") = 0.0
                             ReturnTable.Rows(k)("MidPeriodBudgetPerc") = 0.0
                         End If
                         ReturnTable.Rows(k)("LYPTDPerc") = 0.0

@@ -126,6 +126,8 @@ Public Class FinancialsTests
         Table = Report(Db, "GetWeekSideBySidePNLPTDReport", "@REPORTTYPE=unit", "@REPORTON=U1", "@INCLUDEMIDPERIOD=1")
         Figures(Table, 1, "MidPeriodBudget,MidPeriod,MidPeriodBudgetPerc", 1400, 100.5, 1)
         Figures(Table, 4, "MidPeriodBudget,MidPeriod,MidPeriodPerc", 280, 10, 10 / 100.5)
+        ' A line with no divisor still has its mid period, and a zero percentage.
+        Figures(Table, 8, "MidPeriod,MidPeriodPerc", 0, 0)
     End Sub
 
     <Fact>
