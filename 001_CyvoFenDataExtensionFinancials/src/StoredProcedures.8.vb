@@ -47,7 +47,7 @@ Partial Public Class StoredProcedures
             ResourceFile = Reader.ReadToEnd()
             Reader.Close()
         Catch Ex As Exception
-            ResourceFile = ""
+            Throw New Exception("Unable to read the resource " & FileName, Ex)
         Finally
             Reader = Nothing
         End Try

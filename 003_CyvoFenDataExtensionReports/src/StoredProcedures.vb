@@ -1923,7 +1923,7 @@ Public Class StoredProcedures
 			sr.Close()
 			Return sqlString
 		Catch ex As Exception
-			Return ""
+			Throw New Exception("Unable to read the resource " & FileName, ex)
 		Finally
 			sr = Nothing
 		End Try
