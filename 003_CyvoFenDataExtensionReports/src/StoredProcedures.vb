@@ -364,7 +364,7 @@ Public Class StoredProcedures
 			'-- Assign unit district and region info
 			Dim dtDist As New DataTable
 			If Args.Contains("@PORTALDB") Then
-				sql = GetResourceText("Unit_District_and_Region.txt").Replace("#PORTALDB#", CType(Args.Item("@PORTALDB"), String))
+				sql = GetResourceText("Unit_District_and_Region.txt").Replace("#PORTALDB#", "[" & CType(Args.Item("@PORTALDB"), String).Replace("]", "]]") & "]")
 				sqlCommand1 = New SqlClient.SqlCommand(sql, Connection)
 				sqlCommand1.CommandTimeout = 900
 				sqlDA1 = New SqlClient.SqlDataAdapter(sqlCommand1)
