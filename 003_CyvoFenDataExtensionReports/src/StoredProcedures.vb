@@ -604,13 +604,13 @@ Public Class StoredProcedures
 				' BUSINESS RULE: WE know this report will only produce 16 elements.
 				Dim cnt As Integer = 16
 				For i As Integer = 1 To cnt
-					dtWork.Columns.Add("E" & i, DbType.Double.GetType)
+					dtWork.Columns.Add("E" & i, GetType(Double))
 				Next
 				For i As Integer = 1 To cnt
-					dtWork.Columns.Add("LY" & i, DbType.Double.GetType)
+					dtWork.Columns.Add("LY" & i, GetType(Double))
 				Next
 				For i As Integer = 1 To cnt
-					dtWork.Columns.Add("MTD" & i, DbType.Double.GetType)
+					dtWork.Columns.Add("MTD" & i, GetType(Double))
 				Next
 
 				Dim WIM As Integer = 1
@@ -644,11 +644,11 @@ Public Class StoredProcedures
 						End If
 
 						If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3) = 0
-						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("current")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3) += CType(dr.Item("current"), Integer)
+						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("current")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3) += CType(dr.Item("current"), Double)
 						If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt) = 0
-						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("LY")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3 + cnt) += CType(dr.Item("LY"), Integer)
+						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("LY")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3 + cnt) += CType(dr.Item("LY"), Double)
 						If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt) = 0
-						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("ToDate")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt) += CType(dr.Item("ToDate"), Integer)
+						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("ToDate")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt) += CType(dr.Item("ToDate"), Double)
 
 						If CType(dr.Item("businessdate"), Date).DayOfWeek = IIf(dayofweekstart > 0, dayofweekstart - 1, dayofweekstart - 1 + 7) And newweek Then
 							WIM = WIM + 1
@@ -732,24 +732,24 @@ Public Class StoredProcedures
 				dtWork.Columns.Add("DOW", GetType(String))
 				dtWork.Columns.Add("DOM", GetType(Integer))
 				dtWork.Columns.Add("WIM", GetType(Integer))
-				dtWork.Columns.Add("Rank", DbType.Int32.GetType)
-				dtWork.Columns.Add("RankWTD", DbType.Int32.GetType)
-				dtWork.Columns.Add("Comparable", DbType.Int32.GetType)
+				dtWork.Columns.Add("Rank", GetType(Integer))
+				dtWork.Columns.Add("RankWTD", GetType(Integer))
+				dtWork.Columns.Add("Comparable", GetType(Integer))
 				dtWork.Columns.Add("Unit_Close_Date", GetType(Date))
 
 
 				' BUSINESS RULE: WE know this report will only produce 16 elements.
 				Dim cnt As Integer = 16
 				For i As Integer = 1 To cnt
-					dtWork.Columns.Add("E" & i, DbType.Double.GetType)
+					dtWork.Columns.Add("E" & i, GetType(Double))
 				Next
 				For i As Integer = 1 To cnt
-					dtWork.Columns.Add("LY" & i, DbType.Double.GetType)
+					dtWork.Columns.Add("LY" & i, GetType(Double))
 				Next
 				For i As Integer = 1 To cnt
-					dtWork.Columns.Add("MTD" & i, DbType.Double.GetType)
+					dtWork.Columns.Add("MTD" & i, GetType(Double))
 				Next
-				dtWork.Columns.Add("LYMTD1", DbType.Double.GetType)
+				dtWork.Columns.Add("LYMTD1", GetType(Double))
 
 				Dim AggLYMTD1 As Double = 0.0
 				Dim WIM As Integer = 1
@@ -800,11 +800,11 @@ Public Class StoredProcedures
 						End If
 
 						If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 8)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 8) = 0
-						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("current")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 8) += CType(dr.Item("current"), Integer)
+						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("current")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 8) += CType(dr.Item("current"), Double)
 						If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 8 + cnt)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 8 + cnt) = 0
-						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("LY")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 8 + cnt) += CType(dr.Item("LY"), Integer)
+						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("LY")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 8 + cnt) += CType(dr.Item("LY"), Double)
 						If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 8 + cnt + cnt)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 8 + cnt + cnt) = 0
-						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("ToDate")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 8 + cnt + cnt) += CType(dr.Item("ToDate"), Integer)
+						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("ToDate")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 8 + cnt + cnt) += CType(dr.Item("ToDate"), Double)
 
 						' Additional Rule to LYMTD1
 						If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item("LYMTD1")) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item("LYMTD1") = 0 : AggLYMTD1 = 0
@@ -953,13 +953,13 @@ Public Class StoredProcedures
 
 				Dim cnt As Integer = 60
 				For i As Integer = 1 To cnt
-					dtWork.Columns.Add("E" & i, DbType.Double.GetType)
+					dtWork.Columns.Add("E" & i, GetType(Double))
 				Next
 				For i As Integer = 1 To cnt
-					dtWork.Columns.Add("LY" & i, DbType.Double.GetType)
+					dtWork.Columns.Add("LY" & i, GetType(Double))
 				Next
 				For i As Integer = 1 To cnt
-					dtWork.Columns.Add("MTD" & i, DbType.Double.GetType)
+					dtWork.Columns.Add("MTD" & i, GetType(Double))
 				Next
 
 				Dim WIM As Integer = 1
@@ -993,11 +993,11 @@ Public Class StoredProcedures
 						End If
 
 						If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3) = 0
-						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("current")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3) += CType(dr.Item("current"), Integer)
+						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("current")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3) += CType(dr.Item("current"), Double)
 						If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt) = 0
-						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("LY")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3 + cnt) += CType(dr.Item("LY"), Integer)
+						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("LY")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3 + cnt) += CType(dr.Item("LY"), Double)
 						If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt) = 0
-						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("ToDate")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt) += CType(dr.Item("ToDate"), Integer)
+						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("ToDate")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt) += CType(dr.Item("ToDate"), Double)
 
 						If CType(dr.Item("businessdate"), Date).DayOfWeek = IIf(dayofweekstart > 0, dayofweekstart - 1, dayofweekstart - 1 + 7) And newweek Then
 							WIM = WIM + 1
@@ -1077,22 +1077,22 @@ Public Class StoredProcedures
 				dtWork.Columns.Add("DOW", GetType(String))
 				dtWork.Columns.Add("DOM", GetType(Integer))
 				dtWork.Columns.Add("WIM", GetType(Integer))
-				dtWork.Columns.Add("Rank", DbType.Int32.GetType)
-				dtWork.Columns.Add("RankWTD", DbType.Int32.GetType)
-				dtWork.Columns.Add("Comparable", DbType.Int32.GetType)
+				dtWork.Columns.Add("Rank", GetType(Integer))
+				dtWork.Columns.Add("RankWTD", GetType(Integer))
+				dtWork.Columns.Add("Comparable", GetType(Integer))
 				dtWork.Columns.Add("Unit_Close_Date", GetType(Date))
 
 				Dim cnt As Integer = 60
 				For i As Integer = 1 To cnt
-					dtWork.Columns.Add("E" & i, DbType.Double.GetType)
+					dtWork.Columns.Add("E" & i, GetType(Double))
 				Next
 				For i As Integer = 1 To cnt
-					dtWork.Columns.Add("LY" & i, DbType.Double.GetType)
+					dtWork.Columns.Add("LY" & i, GetType(Double))
 				Next
 				For i As Integer = 1 To cnt
-					dtWork.Columns.Add("MTD" & i, DbType.Double.GetType)
+					dtWork.Columns.Add("MTD" & i, GetType(Double))
 				Next
-				dtWork.Columns.Add("LYMTD1", DbType.Double.GetType)
+				dtWork.Columns.Add("LYMTD1", GetType(Double))
 
 				Dim AggLYMTD1 As Double = 0.0
 				Dim WIM As Integer = 1
@@ -1142,11 +1142,11 @@ Public Class StoredProcedures
 						End If
 
 						If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 8)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 8) = 0
-						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("current")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 8) += CType(dr.Item("current"), Integer)
+						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("current")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 8) += CType(dr.Item("current"), Double)
 						If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 8 + cnt)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 8 + cnt) = 0
-						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("LY")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 8 + cnt) += CType(dr.Item("LY"), Integer)
+						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("LY")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 8 + cnt) += CType(dr.Item("LY"), Double)
 						If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 8 + cnt + cnt)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 8 + cnt + cnt) = 0
-						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("ToDate")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 8 + cnt + cnt) += CType(dr.Item("ToDate"), Integer)
+						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("ToDate")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 8 + cnt + cnt) += CType(dr.Item("ToDate"), Double)
 
 						' Additional Rule to LYMTD1
 						If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item("LYMTD1")) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item("LYMTD1") = 0 : AggLYMTD1 = 0

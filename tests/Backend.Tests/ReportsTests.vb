@@ -7,7 +7,7 @@ Public Class ReportsTests
     ' 4/30/2027) and U3 (D2, R2, no comparable date); the portal names D1 North Side, R1 Northern.
     ' Elements (unit, day of March 2027, element: current, last year, to date): element 1 on the
     ' 1st U1 10,8,10  U2 20,5,20  U3 10,9,10, on the 2nd U1 30,4,45  U2 5,6,25  U3 30,5,40;
-    ' element 2 of U1 on the 1st 0,0,0, 2nd 3,1,3, 7th 4,2,7, 8th 6,3,13, 13th 1,1,14, 14th 1,1,15; U1 on the 1st also
+    ' element 2 of U1 on the 1st 0,0,0, 2nd 3,1,3, 7th 4,2,7, 8th 6,3,13, 13th 1.5,1,14, 14th 1,1,15; U1 on the 1st also
     ' element 17 (7,7,7) and 61 (100,100,100); U3 on the 2nd element 27 (2.5,1.25,2.5).
     ' 3/1/2027 is a Monday. SRC layout 1: 1 Sales (DetailID 10) and 2 Other (20, hidden), both
     ' reversed, 3 Total (adds ReportIDs 1,2), 4 Cost (30), 5 Profit (3 less 4), all as a percent of 3.
@@ -21,7 +21,7 @@ Public Class ReportsTests
         "('U1', '3/1/2027', 'Mon', 1, 1, 10, 8, 10), ('U2', '3/1/2027', 'Mon', 1, 1, 20, 5, 20), ('U3', '3/1/2027', 'Mon', 1, 1, 10, 9, 10), " &
         "('U1', '3/2/2027', 'Tue', 2, 1, 30, 4, 45), ('U2', '3/2/2027', 'Tue', 2, 1, 5, 6, 25), ('U3', '3/2/2027', 'Tue', 2, 1, 30, 5, 40), " &
         "('U1', '3/1/2027', 'Mon', 1, 2, 0, 0, 0), ('U1', '3/2/2027', 'Tue', 2, 2, 3, 1, 3), ('U1', '3/7/2027', 'Sun', 7, 2, 4, 2, 7), " &
-        "('U1', '3/8/2027', 'Mon', 8, 2, 6, 3, 13), ('U1', '3/13/2027', 'Sat', 13, 2, 1, 1, 14), ('U1', '3/14/2027', 'Sun', 14, 2, 1, 1, 15), " &
+        "('U1', '3/8/2027', 'Mon', 8, 2, 6, 3, 13), ('U1', '3/13/2027', 'Sat', 13, 2, 1.5, 1, 14), ('U1', '3/14/2027', 'Sun', 14, 2, 1, 1, 15), " &
         "('U1', '3/1/2027', 'Mon', 1, 17, 7, 7, 7), ('U1', '3/1/2027', 'Mon', 1, 61, 100, 100, 100), " &
         "('U3', '3/2/2027', 'Tue', 2, 27, 2.5, 1.25, 2.5);" & vbLf &
         "INSERT INTO Portal.dbo.tblDistrict (District, DistrictName) VALUES ('D1', 'North Side'), ('D2', 'South Side');" & vbLf &
@@ -100,6 +100,7 @@ Public Class ReportsTests
         Assert.Equal("40,22,40,0,0,0", Values(RowOf(Table, 1), "E1,LY1,MTD1,E2,LY2,MTD2"))
         Assert.Equal("65,15,110,3,1,3", Values(RowOf(Table, 2), "E1,LY1,MTD1,E2,LY2,MTD2"))
         Assert.Equal("0,6,3,13", Values(RowOf(Table, 8), "E1,E2,LY2,MTD2"))
+        Assert.Equal("1.5", Values(Report("GetElementalReportWithoutUnits", 13, 13).Rows(0), "E2"))
     End Sub
 
     <Fact>
@@ -108,6 +109,7 @@ Public Class ReportsTests
         Assert.Equal(2, Table.Rows.Count)
         Assert.Equal("30,13,30,7,7,7", Values(RowOf(Table, 1), "E1,LY1,MTD1,E17,LY17,MTD17"))
         Assert.Equal("35,10,70,3", Values(RowOf(Table, 2), "E1,LY1,MTD1,E2"))
+        Assert.Equal("2.5,1.25", Values(RowOf(Report("GetElementalReportWithoutUnits60", 2, 2, "@REPORTTYPE=region", "@REPORTON=R2"), 2), "E27,LY27"))
         Assert.Equal(0, Report("GetElementalReportWithoutUnits60", 1, 2, "@REPORTTYPE=region", "@REPORTON=St John's").Rows.Count)
     End Sub
 
@@ -128,6 +130,8 @@ Public Class ReportsTests
         Assert.Equal("5,6,25,11", Values(RowOf(Table, 2, "U2"), "E1,LY1,MTD1,LYMTD1"))
         Assert.Equal(New Date(2027, 4, 30), RowOf(Table, 1, "U2")("Unit_Close_Date"))
         Assert.Equal(DBNull.Value, RowOf(Table, 1, "U1")("Unit_Close_Date"))
+        Assert.Equal({GetType(Integer), GetType(Double)}, {Table.Columns("Rank").DataType, Table.Columns("E1").DataType})
+        Assert.Equal("1.5", Values(RowOf(Report("GetElementalReportWithUnits", 13, 13), 13, "U1"), "E2"))
     End Sub
 
     <Fact>
@@ -136,6 +140,8 @@ Public Class ReportsTests
         Assert.Equal("U1,U1", Joined(Table, "UnitNum"))
         Assert.Equal("10,8,10,8,7,7,7", Values(RowOf(Table, 1), "E1,LY1,MTD1,LYMTD1,E17,LY17,MTD17"))
         Assert.Equal("30,45,12,3", Values(RowOf(Table, 2), "E1,MTD1,LYMTD1,E2"))
+        Assert.Equal(GetType(Integer), Table.Columns("Rank").DataType)
+        Assert.Equal("2.5,1.25", Values(RowOf(Report("GetElementalReportWithUnits60", 2, 2, "@REPORTTYPE=unit", "@REPORTON=U3"), 2), "E27,LY27"))
     End Sub
 
     <Fact>
