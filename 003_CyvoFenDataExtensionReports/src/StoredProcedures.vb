@@ -1331,12 +1331,14 @@ Public Class StoredProcedures
 						dtWork.Rows.Add(newarray)
 					End If
 
-					If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3) = 0.0#
-					If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("current")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3) += CType(dr.Item("current"), Double)
-					If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt) = 0.0#
-					If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("LY")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3 + cnt) += CType(dr.Item("LY"), Double)
-					If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt) = 0.0#
-					If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("ToDate")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt) += CType(dr.Item("ToDate"), Double)
+					If dr.Item("elementid") > 0 And dr.Item("elementid") < 28 Then
+						If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3) = 0.0#
+						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("current")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3) += CType(dr.Item("current"), Double)
+						If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt) = 0.0#
+						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("LY")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3 + cnt) += CType(dr.Item("LY"), Double)
+						If IsDBNull(dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt)) Then dtWork.Rows.Item(dtWork.Rows.Count - 1).Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt) = 0.0#
+						If Not IsDBNull(dr.Item("elementid")) And Not IsDBNull(dr.Item("ToDate")) Then cdr = dtWork.Rows.Item(dtWork.Rows.Count - 1) : cdr.Item(CType(dr.Item("elementid"), Integer) + 3 + cnt + cnt) += CType(dr.Item("ToDate"), Double)
+					End If
 
 					If CType(dr.Item("businessdate"), Date).DayOfWeek = IIf(dayofweekstart > 0, dayofweekstart - 1, dayofweekstart - 1 + 7) And newweek Then
 						WIM = WIM + 1

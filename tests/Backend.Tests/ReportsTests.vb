@@ -158,6 +158,8 @@ Public Class ReportsTests
         Dim Table = Report("GetSalesProductivityLog", 1, 2, "@REPORTTYPE=unit", "@REPORTON=U3")
         Assert.Equal("10,9,10,0", Values(RowOf(Table, 1), "E1,LY1,MTD1,E27"))
         Assert.Equal("30,5,40,2.5,1.25,2.5", Values(RowOf(Table, 2), "E1,LY1,MTD1,E27,LY27,MTD27"))
+        ' U1's element 61 is past the last column and left out.
+        Assert.Equal("10,8,10,7,0", Values(RowOf(Report("GetSalesProductivityLog", 1, 1, "@REPORTTYPE=unit", "@REPORTON=U1"), 1), "E1,LY1,MTD1,E17,MTD7"))
     End Sub
 
     <Fact>
