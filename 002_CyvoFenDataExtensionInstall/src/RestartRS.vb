@@ -50,10 +50,10 @@ Public Class RestartRS
                 restartProcess_Exited(Me, Nothing)
             Else
                 WriteInfo("Unable to start reporting services")
-                btOK.Enabled = True
+                If Me.IsHandleCreated Then Me.Invoke(New Action(Sub() btOK.Enabled = True))
             End If
         Else
-            btOK.Enabled = True
+            If Me.IsHandleCreated Then Me.Invoke(New Action(Sub() btOK.Enabled = True))
         End If
     End Sub
 
@@ -61,14 +61,18 @@ Public Class RestartRS
         Me.Close()
     End Sub
 
+    ''' <summary>
+    ''' Called from the worker thread, so the label is written on the dialog's own thread. A dialog
+    ''' closed before the restart ends has no window left, and the status is dropped.
+    ''' </summary>
     Private Sub WriteInfo(ByVal txt As String)
-        lblStatus.Text = txt
+        If Me.IsHandleCreated Then Me.Invoke(New Action(Sub() lblStatus.Text = txt))
     End Sub
 
     Private Sub DoStuff()
         Thread.Sleep(1000)
 
-        lblStatus.Text = "Stopping Reporting Services..."
+        WriteInfo("Stopping Reporting Services...")
         Dim psi As New ProcessStartInfo
         psi.FileName = "net.exe"
         psi.WindowStyle = ProcessWindowStyle.Hidden

@@ -19,6 +19,7 @@ Public Class InstallerTests
     Private ReadOnly Notes As New List(Of String)
     Private Answer As MsgBoxResult = MsgBoxResult.Yes
     Private WizardShown, Stepping As Boolean
+    Private Waited As Integer
     Private WithEvents Clock As New Timer With {.Interval = 100}
 
     ' Mono reads MONO_REGISTRY_PATH (LocalMachine) once, and HOME (CurrentUser) at start-up, so the
@@ -88,6 +89,19 @@ Public Class InstallerTests
         Assert.Equal(0, Count(Config, "//Extension") + Count(Policy, "//CodeGroup[@Name]"))
         Assert.Empty(Directory.GetFiles(Path.Combine(Folder, "bin")))
         Assert.Null(Recorded())
+        Assert.Equal({"stop ReportServer", "start ReportServer"}, File.ReadAllLines(NetLog))
+    End Sub
+
+    <Fact>
+    Public Sub RestartWritesTheDialogOnItsOwnThread()
+        Machine()
+        Control.CheckForIllegalCrossThreadCalls = True
+        Try
+            Run(Click("Next"), Click("Next"), Click("Next"), Click("Next"), Click("Finish"))
+        Finally
+            Control.CheckForIllegalCrossThreadCalls = False
+        End Try
+        Assert.Empty(Messages)
         Assert.Equal({"stop ReportServer", "start ReportServer"}, File.ReadAllLines(NetLog))
     End Sub
 
@@ -241,7 +255,8 @@ Public Class InstallerTests
 
     ' Message boxes are answered and the restart dialog's Done pressed at once, even while a step
     ' waits on them (a step runs outside the tick, for mono's timer does not tick inside its own
-    ' handler); the wizard's next step runs once the one before it has returned.
+    ' handler); the wizard's next step runs once the one before it has returned. A restart dialog
+    ' whose Done stays disabled for a minute is closed, so its test fails instead of hanging.
     Private Sub Clock_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Clock.Tick
         For Each Open As Form In Application.OpenForms.Cast(Of Form).ToList()
             If Open.GetType().Name = "MessageBoxForm" Then
@@ -249,6 +264,9 @@ Public Class InstallerTests
                 Open.DialogResult = CType(Answer, DialogResult)
             ElseIf TypeOf Open Is RestartRS AndAlso Open.Controls("btOK").Enabled Then
                 CType(Open.Controls("btOK"), Button).PerformClick()
+            ElseIf TypeOf Open Is RestartRS Then
+                Waited += 1
+                If Waited = 600 Then Open.Close()
             ElseIf TypeOf Open Is RSInstall AndAlso Not Stepping AndAlso Open.Visible Then
                 WizardShown = True
                 If Steps.Count = 0 Then Continue For
