@@ -47,8 +47,10 @@ Public Class RestartRS
             Thread.Sleep(10000)
             restartProcess.WaitForExit()
             If restartProcess.ExitCode = 0 Then
+                restartProcess.Dispose()
                 restartProcess_Exited(Me, Nothing)
             Else
+                restartProcess.Dispose()
                 WriteInfo("Unable to start reporting services")
                 If Me.IsHandleCreated Then Me.Invoke(New Action(Sub() btOK.Enabled = True))
             End If
@@ -80,6 +82,7 @@ Public Class RestartRS
         restartProcess = Process.Start(psi)
         Thread.Sleep(10000)
         restartProcess.WaitForExit()
+        restartProcess.Dispose()
         restartProcess_Exited(Me, Nothing)
     End Sub
 
