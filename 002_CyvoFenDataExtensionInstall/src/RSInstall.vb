@@ -174,9 +174,7 @@ Public Class RSInstall
     ''' </summary>
     Private Sub btBrowseInstall_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btBrowseInstall.Click
         With fbd
-            .ShowDialog(Me)
-
-            txtInstallPath.Text = .SelectedPath
+            If .ShowDialog(Me) = System.Windows.Forms.DialogResult.OK Then txtInstallPath.Text = .SelectedPath
         End With
     End Sub
 
@@ -245,8 +243,7 @@ Public Class RSInstall
 
     Private Sub btSelectUpdateDirectory_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btSelectUpdateDirectory.Click
         With fbd
-            .ShowDialog(Me)
-            txtUpdateRepairInstallDirectory.Text = .SelectedPath
+            If .ShowDialog(Me) = System.Windows.Forms.DialogResult.OK Then txtUpdateRepairInstallDirectory.Text = .SelectedPath
         End With
     End Sub
 
