@@ -163,7 +163,7 @@ Module Startup
             NSRSInstallPath = RSPath
         Else
             IsInstalled = File.Exists(RSPath & "bin\CyvoFen.DataExtension.Financials.dll")
-            IsInstalled = File.Exists(RSPath & "bin\CyvoFen.DataExtension.Reports.dll")
+            IsInstalled = IsInstalled And File.Exists(RSPath & "bin\CyvoFen.DataExtension.Reports.dll")
         End If
 
     End Sub
