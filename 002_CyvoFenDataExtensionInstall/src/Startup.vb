@@ -36,8 +36,9 @@ Module Startup
             End If
 
             ' Look for required RS Info.
-            If RSVersion = "" And RSPath = "" Then
-                ' The check fails only when both the version and the path are missing.
+            If RSPath = "" Then
+                ' The configs and assemblies are all found under RSPath, so a version alone is not
+                ' enough.
                 MsgBox("You do not have Reporting Services Installed.", MsgBoxStyle.Critical, "Error detecting Reporting Services")
                 Exit Sub
             End If
