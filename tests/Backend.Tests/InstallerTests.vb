@@ -34,6 +34,8 @@ Public Class InstallerTests
             Root = Path.GetDirectoryName(Root.TrimEnd("/"c))
         Loop
         Environment.SetEnvironmentVariable("PATH", Path.Combine(Root, "stubs", "ReportServer") & ":" & Environment.GetEnvironmentVariable("PATH"))
+        ' A control written from another thread than its own throws.
+        Control.CheckForIllegalCrossThreadCalls = True
     End Sub
 
     Public Sub New()
@@ -89,19 +91,6 @@ Public Class InstallerTests
         Assert.Equal(0, Count(Config, "//Extension") + Count(Policy, "//CodeGroup[@Name]"))
         Assert.Empty(Directory.GetFiles(Path.Combine(Folder, "bin")))
         Assert.Null(Recorded())
-        Assert.Equal({"stop ReportServer", "start ReportServer"}, File.ReadAllLines(NetLog))
-    End Sub
-
-    <Fact>
-    Public Sub RestartWritesTheDialogOnItsOwnThread()
-        Machine()
-        Control.CheckForIllegalCrossThreadCalls = True
-        Try
-            Run(Click("Next"), Click("Next"), Click("Next"), Click("Next"), Click("Finish"))
-        Finally
-            Control.CheckForIllegalCrossThreadCalls = False
-        End Try
-        Assert.Empty(Messages)
         Assert.Equal({"stop ReportServer", "start ReportServer"}, File.ReadAllLines(NetLog))
     End Sub
 
