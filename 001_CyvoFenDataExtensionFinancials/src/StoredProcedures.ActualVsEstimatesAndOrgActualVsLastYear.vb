@@ -1,7 +1,7 @@
 Option Explicit On
 
 Imports System.Data.SqlClient
-Imports Microsoft.ReportingServices.DataProcessingExtension
+Imports Microsoft.ReportingServices.DataProcessing
 Partial Public Class StoredProcedures
 
 #Region "Actual vs Estimates"

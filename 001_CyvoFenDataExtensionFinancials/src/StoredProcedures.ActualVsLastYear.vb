@@ -1,5 +1,5 @@
 Imports System.Data.SqlClient
-Imports Microsoft.ReportingServices.DataExtensions
+Imports Microsoft.ReportingServices.DataProcessing
 
 
 Partial Public Class StoredProcedures
