@@ -47,7 +47,7 @@ ByVal Params As DSXParameterCollection) As DataTable
         IncludeMidPeriod = False
 
         If IsNothing(Connection) = False Then
-            If Connection.State <> 1 Then
+            If Connection.State <> ConnectionState.Open Then
                 Connection.Open()
             End If
 
