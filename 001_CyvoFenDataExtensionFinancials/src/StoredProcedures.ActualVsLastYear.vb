@@ -6,7 +6,7 @@ Partial Public Class StoredProcedures
 
 
     'Actual vs. LY PNL Report
-    Public Function GetActualVsLastYearPNLReport(ByVal Connection As SqlConnection, ByVal Params As Object) As DataTable
+    Public Function GetActualVsLastYearPNLReport(ByVal Connection As SqlConnection, ByVal Params As DSXParameterCollection) As DataTable
 
         'Get Parameters
         Dim args As SortedList = GetArguments(Params)
