@@ -7,8 +7,8 @@ Partial Public Class StoredProcedures
 #Region "Actual vs Estimates"
 
     Public Function GetActualVsEstimatesPNLReport(ByVal Connection As SqlClient.SqlConnection, ByVal Params As DSXParameterCollection) As DataTable
-        Dim Los As SortedList = GetArguments(Params)
-        Dim ReportID As Integer = CInt(IIf(Los.Contains("@REPORTID"), Los("@REPORTID"), 1))
+        Dim Args As SortedList = GetArguments(Params)
+        Dim ReportID As Integer = CInt(IIf(Args.Contains("@REPORTID"), Args("@REPORTID"), 1))
         Dim ReportTable As New DataTable
         Dim EstimateTable As New DataTable
         Dim FiscalLookup As New DataTable
@@ -23,39 +23,39 @@ Partial Public Class StoredProcedures
             Dim PNLFiscalSql As String = GetResourceText("PNLFiscal_SQL.txt")
             Dim PNLRangeSql As String = GetResourceText("PNLDateRange_SQL.txt").Replace(" + SUM(isnull(Estimate.ExtAmt,0))", "")
             Dim Sql As String
-            If Los("@STARTDATE") = "" Then
-                If Not Los.Contains("@STARTDATE") Then
-                    Los.Add("@STARTDATE", Now.ToShortDateString.ToString)
+            If Args("@STARTDATE") = "" Then
+                If Not Args.Contains("@STARTDATE") Then
+                    Args.Add("@STARTDATE", Now.ToShortDateString.ToString)
                 Else
-                    Los("@STARTDATE") = Now.ToShortDateString.ToString
+                    Args("@STARTDATE") = Now.ToShortDateString.ToString
                 End If
             End If
-            If Los("@ENDDATE") = "" Then Los("@ENDDATE") = Los("@STARTDATE")
+            If Args("@ENDDATE") = "" Then Args("@ENDDATE") = Args("@STARTDATE")
 
             Sql = ""
             Try
-                Sql = PNLFiscalSql.Replace("#DATETOPROC#", CDate(Los("@ENDDATE")).ToShortDateString)
-                Sql = DoUnitReplacements(Sql, CStr(IIf(Los.Contains("@REPORTTYPE"), CStr(Los("@REPORTTYPE")), "")), CStr(IIf(Los.Contains("@REPORTON"), CStr(Los("@REPORTON")), "")))
+                Sql = PNLFiscalSql.Replace("#DATETOPROC#", CDate(Args("@ENDDATE")).ToShortDateString)
+                Sql = DoUnitReplacements(Sql, CStr(IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), "")), CStr(IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), "")))
                 Dim SqlCommand As New SqlCommand(Sql, Connection)
                 SqlCommand.CommandTimeout = 60
                 Dim Adapter As New SqlDataAdapter(SqlCommand)
                 Adapter.Fill(FiscalLookup)
 
                 'Load the main datasource
-                Sql = PNLSql.Replace("#STARTDATE#", CDate(Los("@STARTDATE")).ToShortDateString).Replace("#ENDDATE#", CDate(Los("@ENDDATE")).ToShortDateString).Replace("#REPORTID#", CStr(ReportID))
-                Sql = DoUnitReplacements(Sql, CStr(IIf(Los.Contains("@REPORTTYPE"), CStr(Los("@REPORTTYPE")), "")), CStr(IIf(Los.Contains("@REPORTON"), CStr(Los("@REPORTON")), "")))
+                Sql = PNLSql.Replace("#STARTDATE#", CDate(Args("@STARTDATE")).ToShortDateString).Replace("#ENDDATE#", CDate(Args("@ENDDATE")).ToShortDateString).Replace("#REPORTID#", CStr(ReportID))
+                Sql = DoUnitReplacements(Sql, CStr(IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), "")), CStr(IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), "")))
                 SqlCommand = New SqlCommand(Sql, Connection)
                 SqlCommand.CommandTimeout = 60
-                SqlCommand.Parameters.Add(New SqlParameter("@ReportOn", "" & Los("@REPORTON")))
+                SqlCommand.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
                 Adapter = New SqlDataAdapter(SqlCommand)
                 Adapter.Fill(ReportTable)
 
                 'Load the estimates
-                Sql = PNLEstimateRangeSql.Replace("#STARTDATE#", CDate(Los("@STARTDATE")).ToShortDateString).Replace("#ENDDATE#", CDate(Los("@ENDDATE")).ToShortDateString)
-                Sql = DoUnitReplacements(Sql, CStr(IIf(Los.Contains("@REPORTTYPE"), CStr(Los("@REPORTTYPE")), "")), CStr(IIf(Los.Contains("@REPORTON"), CStr(Los("@REPORTON")), "")))
+                Sql = PNLEstimateRangeSql.Replace("#STARTDATE#", CDate(Args("@STARTDATE")).ToShortDateString).Replace("#ENDDATE#", CDate(Args("@ENDDATE")).ToShortDateString)
+                Sql = DoUnitReplacements(Sql, CStr(IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), "")), CStr(IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), "")))
                 SqlCommand = New SqlCommand(Sql, Connection)
                 SqlCommand.CommandTimeout = 60
-                SqlCommand.Parameters.Add(New SqlParameter("@ReportOn", "" & Los("@REPORTON")))
+                SqlCommand.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
                 Adapter = New SqlDataAdapter(SqlCommand)
                 Adapter.Fill(EstimateTable)
 
@@ -79,7 +79,7 @@ Partial Public Class StoredProcedures
                     i += 1
                 Next
 
-                Dim s As String = ""
+                Dim LastFilter As String = ""
                 Try
                     'reverse the unit signs for the estimates too
                     i = 0
@@ -92,36 +92,36 @@ Partial Public Class StoredProcedures
                     Next
 
                     i = 0
-                    Dim SubS As String = ""
+                    Dim SelectFilter As String = ""
                     For Each Row As DataRow In ReportTable.Rows
-                        SubS = ""
+                        SelectFilter = ""
                         If Not IsDBNull(Row("AddIDs")) AndAlso Row("AddIDs") <> "" Then
-                            For Each f As String In CStr(Row("AddIDs")).Split(","c)
+                            For Each ID As String In CStr(Row("AddIDs")).Split(","c)
                                 If Row("CalcReportAmt") = True Then
-                                    SubS += "ReportID=" & f & " OR "
+                                    SelectFilter += "ReportID=" & ID & " OR "
                                 ElseIf Row("CalcDetailAmt") = True Then
-                                    SubS += "DetailID=" & f & " OR "
+                                    SelectFilter += "DetailID=" & ID & " OR "
                                 End If
                             Next
-                            SubS = SubS.Substring(0, SubS.Length - 3)
-                            s = "Add:" & SubS
-                            For Each SRow As DataRow In ReportTable.Select(SubS)
+                            SelectFilter = SelectFilter.Substring(0, SelectFilter.Length - 3)
+                            LastFilter = "Add:" & SelectFilter
+                            For Each SRow As DataRow In ReportTable.Select(SelectFilter)
                                 ReportTable.Rows(i)("DateTotal") += SRow("DateTotal")
                                 ReportTable.Rows(i)("EstimateTotal") += SRow("EstimateTotal")
                             Next
                         End If
-                        SubS = ""
+                        SelectFilter = ""
                         If Not IsDBNull(Row("SubtractIDs")) AndAlso Row("SubtractIDs") <> "" Then
-                            For Each f As String In CStr(Row("SubtractIDs")).Split(","c)
+                            For Each ID As String In CStr(Row("SubtractIDs")).Split(","c)
                                 If Row("CalcReportAmt") = True Then
-                                    SubS += "ReportID=" & f & " OR "
+                                    SelectFilter += "ReportID=" & ID & " OR "
                                 ElseIf Row("CalcDetailAmt") = True Then
-                                    SubS += "DetailID=" & f & " OR "
+                                    SelectFilter += "DetailID=" & ID & " OR "
                                 End If
                             Next
-                            SubS = SubS.Substring(0, SubS.Length - 3)
-                            s = "Subtract:" & SubS
-                            For Each SRow As DataRow In ReportTable.Select(SubS)
+                            SelectFilter = SelectFilter.Substring(0, SelectFilter.Length - 3)
+                            LastFilter = "Subtract:" & SelectFilter
+                            For Each SRow As DataRow In ReportTable.Select(SelectFilter)
                                 ReportTable.Rows(i)("DateTotal") -= SRow("DateTotal")
                                 ReportTable.Rows(i)("EstimateTotal") -= SRow("EstimateTotal")
                             Next
@@ -167,7 +167,7 @@ Partial Public Class StoredProcedures
 
                 'Now implement Summary Detail
 
-                If Los.Contains("@REPORTDETAIL") AndAlso CStr(Los("@REPORTDETAIL")).ToLower = "summary" Then
+                If Args.Contains("@REPORTDETAIL") AndAlso CStr(Args("@REPORTDETAIL")).ToLower = "summary" Then
 
                     For Each r As DataRow In ReportTable.Select("CalcDetailAmt = 0 AND CalcReportAmt=0")
                         ReportTable.Rows.Remove(r)
@@ -194,12 +194,12 @@ Partial Public Class StoredProcedures
 
         Dim ShortReportTable As DataTable
 
-        Dim ReportTable As New DataTable
+        Dim OrgTable As New DataTable
         Dim StandardReportTable As DataTable = Nothing
 
         If Not Connection Is Nothing Then
-            Dim SqlCommand1 As SqlCommand
-            Dim Adapter1 As SqlDataAdapter
+            Dim OrgCommand As SqlCommand
+            Dim OrgAdapter As SqlDataAdapter
             Dim sql As String = ""
 
             ' Open connection if it is not open
@@ -266,13 +266,13 @@ Partial Public Class StoredProcedures
                         'Get the unit numbers within the district
                         sql = "Select Unit_Number as Org, Unit_ShortName, Unit_District from Dim_Unit Where Unit_District=@District Order By Unit_Number"
 
-                        SqlCommand1 = New SqlCommand(sql, Connection)
-                        SqlCommand1.Parameters.Add(New SqlParameter("@District", CStr(Params("@REPORTON"))))
-                        SqlCommand1.CommandTimeout = 60
-                        Adapter1 = New SqlDataAdapter(SqlCommand1)
-                        Adapter1.Fill(ReportTable)
+                        OrgCommand = New SqlCommand(sql, Connection)
+                        OrgCommand.Parameters.Add(New SqlParameter("@District", CStr(Params("@REPORTON"))))
+                        OrgCommand.CommandTimeout = 60
+                        OrgAdapter = New SqlDataAdapter(OrgCommand)
+                        OrgAdapter.Fill(OrgTable)
 
-                        For Each UnitRow As DataRow In ReportTable.Rows
+                        For Each UnitRow As DataRow In OrgTable.Rows
                             Params("@REPORTTYPE") = "unit"
                             Params("@REPORTON") = UnitRow("Org")
                             StandardReportTable = Me.GetActualVsLastYearPNLReport(Connection, Params)
@@ -294,13 +294,13 @@ Partial Public Class StoredProcedures
                         'Get the districts within the region
                         sql = "Select Unit_District as Org, Unit_Region from Dim_Unit Where Unit_Region=@Region Group By Unit_District, Unit_Region"
 
-                        SqlCommand1 = New SqlCommand(sql, Connection)
-                        SqlCommand1.Parameters.Add(New SqlParameter("@Region", CStr(Params("@REPORTON"))))
-                        SqlCommand1.CommandTimeout = 60
-                        Adapter1 = New SqlDataAdapter(SqlCommand1)
-                        Adapter1.Fill(ReportTable)
+                        OrgCommand = New SqlCommand(sql, Connection)
+                        OrgCommand.Parameters.Add(New SqlParameter("@Region", CStr(Params("@REPORTON"))))
+                        OrgCommand.CommandTimeout = 60
+                        OrgAdapter = New SqlDataAdapter(OrgCommand)
+                        OrgAdapter.Fill(OrgTable)
 
-                        For Each DistrictRow As DataRow In ReportTable.Rows
+                        For Each DistrictRow As DataRow In OrgTable.Rows
                             Params("@REPORTTYPE") = "district"
                             Params("@REPORTON") = DistrictRow("Org")
                             StandardReportTable = Me.GetActualVsLastYearPNLReport(Connection, Params)
@@ -322,12 +322,12 @@ Partial Public Class StoredProcedures
                         'Get the regions
                         sql = "Select Unit_Region as Org, Unit_National = 'All' from dim_unit Group By Unit_Region"
 
-                        SqlCommand1 = New SqlCommand(sql, Connection)
-                        SqlCommand1.CommandTimeout = 60
-                        Adapter1 = New SqlDataAdapter(SqlCommand1)
-                        Adapter1.Fill(ReportTable)
+                        OrgCommand = New SqlCommand(sql, Connection)
+                        OrgCommand.CommandTimeout = 60
+                        OrgAdapter = New SqlDataAdapter(OrgCommand)
+                        OrgAdapter.Fill(OrgTable)
 
-                        For Each RegionRow As DataRow In ReportTable.Rows
+                        For Each RegionRow As DataRow In OrgTable.Rows
                             Params("@REPORTTYPE") = "region"
                             Params("@REPORTON") = RegionRow("Org")
                             StandardReportTable = Me.GetActualVsLastYearPNLReport(Connection, Params)
@@ -352,8 +352,8 @@ Partial Public Class StoredProcedures
             End Try
 
 
-            SqlCommand1 = Nothing
-            Adapter1 = Nothing
+            OrgCommand = Nothing
+            OrgAdapter = Nothing
 
         End If
 
