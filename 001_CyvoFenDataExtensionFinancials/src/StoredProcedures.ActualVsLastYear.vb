@@ -17,7 +17,7 @@ Partial Public Class StoredProcedures
 
         Dim dt1 As New DataTable 'Summary Return DataTable
         Dim dtWTD As New DataTable
-        Dim dtLastYear As New DataTable
+        Dim dtWTDLY As New DataTable
         Dim dtQTD As New DataTable
         Dim dtQTDLY As New DataTable
         Dim dtPTD As New DataTable
@@ -95,7 +95,7 @@ Partial Public Class StoredProcedures
                 sqlCmd.CommandTimeout = 60
                 sqlCmd.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & args("@REPORTON")))
                 sqlDA = New SqlClient.SqlDataAdapter(sqlCmd)
-                sqlDA.Fill(dtLastYear)
+                sqlDA.Fill(dtWTDLY)
 
                 'Get QuarterStart
                 sql = SourceDateWeek.Replace("#STARTDATE#", CDate(DateDT.Rows(0)("QuarterStart")).ToShortDateString).Replace("#ENDDATE#", CDate(DateDT.Rows(0)("DateToProc")).ToShortDateString)
@@ -193,7 +193,7 @@ Partial Public Class StoredProcedures
                         End Try
 
                         Try
-                            dt1.Rows(x)("LYWTD") = dtLastYear.Select("DetailID=" & row1("DetailID"))(0)("DateTotal")
+                            dt1.Rows(x)("LYWTD") = dtWTDLY.Select("DetailID=" & row1("DetailID"))(0)("DateTotal")
                         Catch
                         End Try
                         Try
@@ -216,7 +216,7 @@ Partial Public Class StoredProcedures
 
 
                 'Now we need to convert all values into the correct report sign convention.
-                Dim RowText As String = ""
+                Dim strLastSelect As String = ""
                 Try
 
                     x = 0
@@ -255,7 +255,7 @@ Partial Public Class StoredProcedures
                             Next
                             strSelect = strSelect.Substring(0, strSelect.Length - 3)
 
-                            RowText = "Add:" & strSelect
+                            strLastSelect = "Add:" & strSelect
                             For Each dr1 As DataRow In dt1.Select(strSelect)
                                 'Add that to the end of other row value.
                                 dt1.Rows(x)("DateTotal") += dr1("DateTotal")
@@ -282,7 +282,7 @@ Partial Public Class StoredProcedures
                             Next
                             strSelect = strSelect.Substring(0, strSelect.Length - 3)
 
-                            RowText = "Subtract:" & strSelect
+                            strLastSelect = "Subtract:" & strSelect
                             For Each dr1 As DataRow In dt1.Select(strSelect)
                                 'Subtract that from the end of other row value.
                                 dt1.Rows(x)("DateTotal") -= dr1("DateTotal")
