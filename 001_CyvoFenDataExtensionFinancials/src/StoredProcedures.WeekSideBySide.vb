@@ -10,16 +10,16 @@ Partial Public Class StoredProcedures
         reportID = IIf(Args.Contains("@REPORTID"), Args("@REPORTID"), 1)
 
         Dim ds As New DataTable
-        Dim DateDS As New DataTable, FiDS As New DataTable, BugDS As New DataTable
+        Dim PTDDS As New DataTable, FiscalDS As New DataTable, BudgetDS As New DataTable
         Dim dsW1 As New DataTable, dsW2 As New DataTable, dsW3 As New DataTable, dsW4 As New DataTable, dsW5 As New DataTable
         If Not Connection Is Nothing Then
             Dim myAdapter As SqlDataAdapter
-            Dim P1Where As String
-            Dim P1Command As SqlCommand
-            Dim s As String, cdt As String
+            Dim sql As String
+            Dim cmd As SqlCommand
+            Dim SelectFilter As String, LastFilter As String
             Dim FiscalSQL As String, BudgetSQL As String, ProcDateRangeSQL As String
             Dim FormatSQL As String
-            Dim rw As DataRow, aw As DataRow
+            Dim rw As DataRow, MatchRow As DataRow
 
             If Connection.State <> ConnectionState.Open Then
                 Connection.Open()
@@ -38,83 +38,83 @@ Partial Public Class StoredProcedures
                 End If
             End If
             If Args("@ENDDATE") = "" Then Args("@ENDDATE") = Args("@STARTDATE")
-            s = ""
+            sql = ""
             Try
-                s = FiscalSQL.Replace("#DATETOPROC#", CDate(Args("@ENDDATE")).ToShortDateString)
-                s = DoUnitReplacements(s, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
-                P1Command = New SqlCommand(s, Connection)
-                P1Command.CommandTimeout = 60
-                myAdapter = New SqlDataAdapter(P1Command)
-                myAdapter.Fill(FiDS)
+                sql = FiscalSQL.Replace("#DATETOPROC#", CDate(Args("@ENDDATE")).ToShortDateString)
+                sql = DoUnitReplacements(sql, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
+                cmd = New SqlCommand(sql, Connection)
+                cmd.CommandTimeout = 60
+                myAdapter = New SqlDataAdapter(cmd)
+                myAdapter.Fill(FiscalDS)
 
-                P1Where = FormatSQL.Replace("#STARTDATE#", CDate(Args("@STARTDATE")).ToShortDateString).Replace("#ENDDATE#", CDate(Args("@ENDDATE")).ToShortDateString).Replace("#REPORTID#", CStr(reportID))
-                P1Where = DoUnitReplacements(P1Where, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
-                P1Command = New SqlCommand(P1Where, Connection)
-                P1Command.CommandTimeout = 60
-                P1Command.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
-                myAdapter = New SqlDataAdapter(P1Command)
+                sql = FormatSQL.Replace("#STARTDATE#", CDate(Args("@STARTDATE")).ToShortDateString).Replace("#ENDDATE#", CDate(Args("@ENDDATE")).ToShortDateString).Replace("#REPORTID#", CStr(reportID))
+                sql = DoUnitReplacements(sql, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
+                cmd = New SqlCommand(sql, Connection)
+                cmd.CommandTimeout = 60
+                cmd.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
+                myAdapter = New SqlDataAdapter(cmd)
                 myAdapter.Fill(ds)
 
-                P1Where = BudgetSQL.Replace("#FISCALYEAR#", CStr(FiDS.Rows(0).Item("FiscalYear"))).Replace("#FISCALPERIOD#", CStr(FiDS.Rows(0).Item("FiscalPeriod")))
-                P1Where = DoUnitReplacements(P1Where, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
-                P1Command = New SqlCommand(P1Where, Connection)
-                P1Command.CommandTimeout = 60
-                P1Command.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
-                myAdapter = New SqlDataAdapter(P1Command)
-                myAdapter.Fill(BugDS)
+                sql = BudgetSQL.Replace("#FISCALYEAR#", CStr(FiscalDS.Rows(0).Item("FiscalYear"))).Replace("#FISCALPERIOD#", CStr(FiscalDS.Rows(0).Item("FiscalPeriod")))
+                sql = DoUnitReplacements(sql, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
+                cmd = New SqlCommand(sql, Connection)
+                cmd.CommandTimeout = 60
+                cmd.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
+                myAdapter = New SqlDataAdapter(cmd)
+                myAdapter.Fill(BudgetDS)
 
                 'get date total for w1
-                P1Where = ProcDateRangeSQL.Replace("#STARTDATE#", CDate(FiDS.Rows(0).Item("W1Start")).ToShortDateString).Replace("#ENDDATE#", CDate(FiDS.Rows(0).Item("W1End")).ToShortDateString)
-                P1Where = DoUnitReplacements(P1Where, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
-                P1Command = New SqlCommand(P1Where, Connection)
-                P1Command.CommandTimeout = 60
-                P1Command.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
-                myAdapter = New SqlDataAdapter(P1Command)
+                sql = ProcDateRangeSQL.Replace("#STARTDATE#", CDate(FiscalDS.Rows(0).Item("W1Start")).ToShortDateString).Replace("#ENDDATE#", CDate(FiscalDS.Rows(0).Item("W1End")).ToShortDateString)
+                sql = DoUnitReplacements(sql, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
+                cmd = New SqlCommand(sql, Connection)
+                cmd.CommandTimeout = 60
+                cmd.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
+                myAdapter = New SqlDataAdapter(cmd)
                 myAdapter.Fill(dsW1)
                 'get date total for w2
-                P1Where = ProcDateRangeSQL.Replace("#STARTDATE#", CDate(FiDS.Rows(0).Item("W2Start")).ToShortDateString).Replace("#ENDDATE#", CDate(FiDS.Rows(0).Item("W2End")).ToShortDateString)
-                P1Where = DoUnitReplacements(P1Where, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
-                P1Command = New SqlCommand(P1Where, Connection)
-                P1Command.CommandTimeout = 60
-                P1Command.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
-                myAdapter = New SqlDataAdapter(P1Command)
+                sql = ProcDateRangeSQL.Replace("#STARTDATE#", CDate(FiscalDS.Rows(0).Item("W2Start")).ToShortDateString).Replace("#ENDDATE#", CDate(FiscalDS.Rows(0).Item("W2End")).ToShortDateString)
+                sql = DoUnitReplacements(sql, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
+                cmd = New SqlCommand(sql, Connection)
+                cmd.CommandTimeout = 60
+                cmd.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
+                myAdapter = New SqlDataAdapter(cmd)
                 myAdapter.Fill(dsW2)
                 'get date total for w3
-                P1Where = ProcDateRangeSQL.Replace("#STARTDATE#", CDate(FiDS.Rows(0).Item("W3Start")).ToShortDateString).Replace("#ENDDATE#", CDate(FiDS.Rows(0).Item("W3End")).ToShortDateString)
-                P1Where = DoUnitReplacements(P1Where, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
-                P1Command = New SqlCommand(P1Where, Connection)
-                P1Command.CommandTimeout = 60
-                P1Command.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
-                myAdapter = New SqlDataAdapter(P1Command)
+                sql = ProcDateRangeSQL.Replace("#STARTDATE#", CDate(FiscalDS.Rows(0).Item("W3Start")).ToShortDateString).Replace("#ENDDATE#", CDate(FiscalDS.Rows(0).Item("W3End")).ToShortDateString)
+                sql = DoUnitReplacements(sql, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
+                cmd = New SqlCommand(sql, Connection)
+                cmd.CommandTimeout = 60
+                cmd.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
+                myAdapter = New SqlDataAdapter(cmd)
                 myAdapter.Fill(dsW3)
                 'get date total for w4
-                P1Where = ProcDateRangeSQL.Replace("#STARTDATE#", CDate(FiDS.Rows(0).Item("W4Start")).ToShortDateString).Replace("#ENDDATE#", CDate(FiDS.Rows(0).Item("W4End")).ToShortDateString)
-                P1Where = DoUnitReplacements(P1Where, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
-                P1Command = New SqlCommand(P1Where, Connection)
-                P1Command.CommandTimeout = 60
-                P1Command.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
-                myAdapter = New SqlDataAdapter(P1Command)
+                sql = ProcDateRangeSQL.Replace("#STARTDATE#", CDate(FiscalDS.Rows(0).Item("W4Start")).ToShortDateString).Replace("#ENDDATE#", CDate(FiscalDS.Rows(0).Item("W4End")).ToShortDateString)
+                sql = DoUnitReplacements(sql, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
+                cmd = New SqlCommand(sql, Connection)
+                cmd.CommandTimeout = 60
+                cmd.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
+                myAdapter = New SqlDataAdapter(cmd)
                 myAdapter.Fill(dsW4)
                 'get date total for w5
-                P1Where = ProcDateRangeSQL.Replace("#STARTDATE#", CDate(FiDS.Rows(0).Item("W5Start")).ToShortDateString).Replace("#ENDDATE#", CDate(FiDS.Rows(0).Item("W5End")).ToShortDateString)
-                P1Where = DoUnitReplacements(P1Where, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
-                P1Command = New SqlCommand(P1Where, Connection)
-                P1Command.CommandTimeout = 60
-                P1Command.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
-                myAdapter = New SqlDataAdapter(P1Command)
+                sql = ProcDateRangeSQL.Replace("#STARTDATE#", CDate(FiscalDS.Rows(0).Item("W5Start")).ToShortDateString).Replace("#ENDDATE#", CDate(FiscalDS.Rows(0).Item("W5End")).ToShortDateString)
+                sql = DoUnitReplacements(sql, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
+                cmd = New SqlCommand(sql, Connection)
+                cmd.CommandTimeout = 60
+                cmd.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
+                myAdapter = New SqlDataAdapter(cmd)
                 myAdapter.Fill(dsW5)
                 'get date total for full time frame for running total
 
-                P1Where = ProcDateRangeSQL.Replace("#STARTDATE#", CDate(FiDS.Rows(0).Item("FirstDayOfPeriod")).ToShortDateString).Replace("#ENDDATE#", CDate(FiDS.Rows(0).Item("DateToProc")).ToShortDateString)
-                P1Where = DoUnitReplacements(P1Where, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
-                P1Command = New SqlCommand(P1Where, Connection)
-                P1Command.CommandTimeout = 60
-                P1Command.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
-                myAdapter = New SqlDataAdapter(P1Command)
-                myAdapter.Fill(DateDS)
+                sql = ProcDateRangeSQL.Replace("#STARTDATE#", CDate(FiscalDS.Rows(0).Item("FirstDayOfPeriod")).ToShortDateString).Replace("#ENDDATE#", CDate(FiscalDS.Rows(0).Item("DateToProc")).ToShortDateString)
+                sql = DoUnitReplacements(sql, IIf(Args.Contains("@REPORTTYPE"), CStr(Args("@REPORTTYPE")), ""), IIf(Args.Contains("@REPORTON"), CStr(Args("@REPORTON")), ""))
+                cmd = New SqlCommand(sql, Connection)
+                cmd.CommandTimeout = 60
+                cmd.Parameters.Add(New SqlParameter("@ReportOn", "" & Args("@REPORTON")))
+                myAdapter = New SqlDataAdapter(cmd)
+                myAdapter.Fill(PTDDS)
 
                 Connection.Close()
-                P1Command = Nothing
+                cmd = Nothing
                 myAdapter = Nothing
             Catch ex As Exception
                 Throw New Exception(ex.Message.ToString & vbCrLf & _
@@ -128,11 +128,11 @@ Partial Public Class StoredProcedures
                 For Each rw In ds.Rows
                     If Not rw("DetailID") = 0 Then
                         Try
-                            ds.Rows(rwx)("PTD") = DateDS.Select("DetailID=" & rw("DetailID"))(0)("DateTotal")
+                            ds.Rows(rwx)("PTD") = PTDDS.Select("DetailID=" & rw("DetailID"))(0)("DateTotal")
                         Catch
                         End Try
                         Try
-                            ds.Rows(rwx)("Budget") = BugDS.Select("DetailID=" & rw("DetailID"))(0)("DateTotal")
+                            ds.Rows(rwx)("Budget") = BudgetDS.Select("DetailID=" & rw("DetailID"))(0)("DateTotal")
                         Catch
                         End Try
                         Try
@@ -158,7 +158,7 @@ Partial Public Class StoredProcedures
                     End If
                     rwx += 1
                 Next
-                cdt = ""
+                LastFilter = ""
                 Try
                     'adjust reverse sign stuff
                     rwx = 0
@@ -177,56 +177,56 @@ Partial Public Class StoredProcedures
                         rwx += 1
                     Next
                     rwx = 0
-                    s = ""
+                    SelectFilter = ""
                     For Each rw In ds.Rows
-                        s = ""
+                        SelectFilter = ""
                         If Not IsDBNull(rw("AddIDs")) Then
 
                             If Not rw("AddIDs") = "" Then
-                                For Each ad As String In CStr(rw("AddIDs")).Split(",")
+                                For Each ID As String In CStr(rw("AddIDs")).Split(",")
                                     If rw("CalcReportAmt") = True Then
-                                        s &= "ReportID=" & ad & " OR "
+                                        SelectFilter &= "ReportID=" & ID & " OR "
                                     ElseIf rw("CalcDetailAmt") = True Then
-                                        s &= "DetailID=" & ad & " OR "
+                                        SelectFilter &= "DetailID=" & ID & " OR "
                                     End If
                                 Next
-                                s = s.Substring(0, s.Length - 3)
-                                cdt = "Add:" & s
-                                For Each aw In ds.Select(s)
-                                    ds.Rows(rwx)("DateTotal") += aw("DateTotal")
-                                    ds.Rows(rwx)("PTD") += aw("PTD")
-                                    ds.Rows(rwx)("Budget") += aw("Budget")
-                                    ds.Rows(rwx)("W1") += aw("W1")
-                                    ds.Rows(rwx)("W2") += aw("W2")
-                                    ds.Rows(rwx)("W3") += aw("W3")
-                                    ds.Rows(rwx)("W4") += aw("W4")
-                                    ds.Rows(rwx)("W5") += aw("W5")
+                                SelectFilter = SelectFilter.Substring(0, SelectFilter.Length - 3)
+                                LastFilter = "Add:" & SelectFilter
+                                For Each MatchRow In ds.Select(SelectFilter)
+                                    ds.Rows(rwx)("DateTotal") += MatchRow("DateTotal")
+                                    ds.Rows(rwx)("PTD") += MatchRow("PTD")
+                                    ds.Rows(rwx)("Budget") += MatchRow("Budget")
+                                    ds.Rows(rwx)("W1") += MatchRow("W1")
+                                    ds.Rows(rwx)("W2") += MatchRow("W2")
+                                    ds.Rows(rwx)("W3") += MatchRow("W3")
+                                    ds.Rows(rwx)("W4") += MatchRow("W4")
+                                    ds.Rows(rwx)("W5") += MatchRow("W5")
                                 Next
                             End If
                         End If
-                        s = ""
+                        SelectFilter = ""
                         If Not IsDBNull(rw("SubtractIDs")) Then
 
                             If Not rw("SubtractIDs") = "" Then
 
-                                For Each ad As String In CStr(rw("SubtractIDs")).Split(",")
+                                For Each ID As String In CStr(rw("SubtractIDs")).Split(",")
                                     If rw("CalcReportAmt") = True Then
-                                        s &= "ReportID=" & ad & " OR "
+                                        SelectFilter &= "ReportID=" & ID & " OR "
                                     ElseIf rw("CalcDetailAmt") = True Then
-                                        s &= "DetailID=" & ad & " OR "
+                                        SelectFilter &= "DetailID=" & ID & " OR "
                                     End If
                                 Next
-                                s = s.Substring(0, s.Length - 3)
-                                cdt = "Subtract:" & s
-                                For Each aw In ds.Select(s)
-                                    ds.Rows(rwx)("DateTotal") -= aw("DateTotal")
-                                    ds.Rows(rwx)("PTD") -= aw("PTD")
-                                    ds.Rows(rwx)("Budget") -= aw("Budget")
-                                    ds.Rows(rwx)("W1") -= aw("W1")
-                                    ds.Rows(rwx)("W2") -= aw("W2")
-                                    ds.Rows(rwx)("W3") -= aw("W3")
-                                    ds.Rows(rwx)("W4") -= aw("W4")
-                                    ds.Rows(rwx)("W5") -= aw("W5")
+                                SelectFilter = SelectFilter.Substring(0, SelectFilter.Length - 3)
+                                LastFilter = "Subtract:" & SelectFilter
+                                For Each MatchRow In ds.Select(SelectFilter)
+                                    ds.Rows(rwx)("DateTotal") -= MatchRow("DateTotal")
+                                    ds.Rows(rwx)("PTD") -= MatchRow("PTD")
+                                    ds.Rows(rwx)("Budget") -= MatchRow("Budget")
+                                    ds.Rows(rwx)("W1") -= MatchRow("W1")
+                                    ds.Rows(rwx)("W2") -= MatchRow("W2")
+                                    ds.Rows(rwx)("W3") -= MatchRow("W3")
+                                    ds.Rows(rwx)("W4") -= MatchRow("W4")
+                                    ds.Rows(rwx)("W5") -= MatchRow("W5")
                                 Next
                             End If
                         End If
