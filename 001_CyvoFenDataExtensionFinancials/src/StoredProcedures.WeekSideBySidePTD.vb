@@ -231,8 +231,8 @@ ByVal Params As DSXParameterCollection) As DataTable
                 Next
 
                 Dim DRFind As DataRow
-                Dim FindReturn As String
-                Dim LastFind As String = ""
+                Dim SelectFilter As String
+                Dim LastFilter As String = ""
                 Try
                     k = 0
                     For Each DRFind In ReturnTable.Rows()
@@ -251,66 +251,66 @@ ByVal Params As DSXParameterCollection) As DataTable
                     Next
 
                     k = 0
-                    FindReturn = ""
+                    SelectFilter = ""
                     For Each DRFind In ReturnTable.Rows()
-                        FindReturn = ""
+                        SelectFilter = ""
                         If IsDBNull(DRFind("AddIDs")) = False Then
                             If DRFind("AddIDs") <> "" Then
-                                Dim FindList As String = DRFind("AddIDs")
-                                For Each Num As String In FindList.Split(",")
+                                Dim IDList As String = DRFind("AddIDs")
+                                For Each ID As String In IDList.Split(",")
                                     If DRFind("CalcReportAmt") = True Then
-                                        FindReturn = FindReturn & "ReportID=" & Num & " OR "
+                                        SelectFilter = SelectFilter & "ReportID=" & ID & " OR "
                                     Else
                                         If DRFind("CalcDetailAmt") = True Then
-                                            FindReturn = FindReturn & "DetailID=" & Num & " OR "
+                                            SelectFilter = SelectFilter & "DetailID=" & ID & " OR "
                                         End If
                                     End If
                                 Next
-                                FindReturn = FindReturn.Substring(0, FindReturn.Length - 3)
-                                LastFind = "Add:" & FindReturn
-                                Dim DRAdd() As DataRow = ReturnTable.Select(FindReturn)
-                                Dim DRAdded As DataRow
-                                For Each DRAdded In DRAdd
-                                    ReturnTable.Rows(k)("DateTotal") = ReturnTable.Rows(k)("DateTotal") + DRAdded("DateTotal")
-                                    ReturnTable.Rows(k)("PTD") = ReturnTable.Rows(k)("PTD") + DRAdded("PTD")
-                                    ReturnTable.Rows(k)("LYPTD") = ReturnTable.Rows(k)("LYPTD") + DRAdded("LYPTD")
-                                    ReturnTable.Rows(k)("Budget") = ReturnTable.Rows(k)("Budget") + DRAdded("Budget")
-                                    ReturnTable.Rows(k)("W1") = ReturnTable.Rows(k)("W1") + DRAdded("W1")
-                                    ReturnTable.Rows(k)("W2") = ReturnTable.Rows(k)("W2") + DRAdded("W2")
-                                    ReturnTable.Rows(k)("W3") = ReturnTable.Rows(k)("W3") + DRAdded("W3")
-                                    ReturnTable.Rows(k)("W4") = ReturnTable.Rows(k)("W4") + DRAdded("W4")
-                                    ReturnTable.Rows(k)("W5") = ReturnTable.Rows(k)("W5") + DRAdded("W5")
+                                SelectFilter = SelectFilter.Substring(0, SelectFilter.Length - 3)
+                                LastFilter = "Add:" & SelectFilter
+                                Dim DRMatches() As DataRow = ReturnTable.Select(SelectFilter)
+                                Dim DRMatch As DataRow
+                                For Each DRMatch In DRMatches
+                                    ReturnTable.Rows(k)("DateTotal") = ReturnTable.Rows(k)("DateTotal") + DRMatch("DateTotal")
+                                    ReturnTable.Rows(k)("PTD") = ReturnTable.Rows(k)("PTD") + DRMatch("PTD")
+                                    ReturnTable.Rows(k)("LYPTD") = ReturnTable.Rows(k)("LYPTD") + DRMatch("LYPTD")
+                                    ReturnTable.Rows(k)("Budget") = ReturnTable.Rows(k)("Budget") + DRMatch("Budget")
+                                    ReturnTable.Rows(k)("W1") = ReturnTable.Rows(k)("W1") + DRMatch("W1")
+                                    ReturnTable.Rows(k)("W2") = ReturnTable.Rows(k)("W2") + DRMatch("W2")
+                                    ReturnTable.Rows(k)("W3") = ReturnTable.Rows(k)("W3") + DRMatch("W3")
+                                    ReturnTable.Rows(k)("W4") = ReturnTable.Rows(k)("W4") + DRMatch("W4")
+                                    ReturnTable.Rows(k)("W5") = ReturnTable.Rows(k)("W5") + DRMatch("W5")
                                 Next
                             End If
                         End If
 
-                        FindReturn = ""
+                        SelectFilter = ""
                         If IsDBNull(DRFind("SubtractIDs")) = False Then
                             If DRFind("SubtractIDs") <> "" Then
-                                Dim FindList As String = DRFind("SubtractIDs")
-                                For Each Num As String In FindList.Split(",")
+                                Dim IDList As String = DRFind("SubtractIDs")
+                                For Each ID As String In IDList.Split(",")
                                     If DRFind("CalcReportAmt") = True Then
-                                        FindReturn = FindReturn & "ReportID=" & Num & " OR "
+                                        SelectFilter = SelectFilter & "ReportID=" & ID & " OR "
                                     Else
                                         If DRFind("CalcDetailAmt") = True Then
-                                            FindReturn = FindReturn & "DetailID=" & Num & " OR "
+                                            SelectFilter = SelectFilter & "DetailID=" & ID & " OR "
                                         End If
                                     End If
                                 Next
-                                FindReturn = FindReturn.Substring(0, FindReturn.Length - 3)
-                                LastFind = "Subtract:" & FindReturn
-                                Dim DRAdd() As DataRow = ReturnTable.Select(FindReturn)
-                                Dim DRAdded As DataRow
-                                For Each DRAdded In DRAdd
-                                    ReturnTable.Rows(k)("DateTotal") = ReturnTable.Rows(k)("DateTotal") - DRAdded("DateTotal")
-                                    ReturnTable.Rows(k)("PTD") = ReturnTable.Rows(k)("PTD") - DRAdded("PTD")
-                                    ReturnTable.Rows(k)("LYPTD") = ReturnTable.Rows(k)("LYPTD") - DRAdded("LYPTD")
-                                    ReturnTable.Rows(k)("Budget") = ReturnTable.Rows(k)("Budget") - DRAdded("Budget")
-                                    ReturnTable.Rows(k)("W1") = ReturnTable.Rows(k)("W1") - DRAdded("W1")
-                                    ReturnTable.Rows(k)("W2") = ReturnTable.Rows(k)("W2") - DRAdded("W2")
-                                    ReturnTable.Rows(k)("W3") = ReturnTable.Rows(k)("W3") - DRAdded("W3")
-                                    ReturnTable.Rows(k)("W4") = ReturnTable.Rows(k)("W4") - DRAdded("W4")
-                                    ReturnTable.Rows(k)("W5") = ReturnTable.Rows(k)("W5") - DRAdded("W5")
+                                SelectFilter = SelectFilter.Substring(0, SelectFilter.Length - 3)
+                                LastFilter = "Subtract:" & SelectFilter
+                                Dim DRMatches() As DataRow = ReturnTable.Select(SelectFilter)
+                                Dim DRMatch As DataRow
+                                For Each DRMatch In DRMatches
+                                    ReturnTable.Rows(k)("DateTotal") = ReturnTable.Rows(k)("DateTotal") - DRMatch("DateTotal")
+                                    ReturnTable.Rows(k)("PTD") = ReturnTable.Rows(k)("PTD") - DRMatch("PTD")
+                                    ReturnTable.Rows(k)("LYPTD") = ReturnTable.Rows(k)("LYPTD") - DRMatch("LYPTD")
+                                    ReturnTable.Rows(k)("Budget") = ReturnTable.Rows(k)("Budget") - DRMatch("Budget")
+                                    ReturnTable.Rows(k)("W1") = ReturnTable.Rows(k)("W1") - DRMatch("W1")
+                                    ReturnTable.Rows(k)("W2") = ReturnTable.Rows(k)("W2") - DRMatch("W2")
+                                    ReturnTable.Rows(k)("W3") = ReturnTable.Rows(k)("W3") - DRMatch("W3")
+                                    ReturnTable.Rows(k)("W4") = ReturnTable.Rows(k)("W4") - DRMatch("W4")
+                                    ReturnTable.Rows(k)("W5") = ReturnTable.Rows(k)("W5") - DRMatch("W5")
                                 Next
                             End If
                         End If
