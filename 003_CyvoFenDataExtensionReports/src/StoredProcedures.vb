@@ -1360,33 +1360,33 @@ Public Class StoredProcedures
 	End Function
 
 	Public Function GetSRCPNLReport(ByVal Connection As SqlClient.SqlConnection, ByVal Params As DSXParameterCollection) As DataTable
-		Dim isql As String, dsql As String, fsql As String
-		Dim fiscaldays As String
+		Dim formatsql As String, budgetsql As String, fsql As String
+		Dim daterangesql As String
 		Dim Args As SortedList = Me.GetArguments(Params)
 		Dim dtD As DataTable
-		Dim dtB As DataTable
-		Dim dtL As DataTable
-		Dim dtLY As DataTable
-		Dim dtLYPER As DataTable
-		Dim dtF As DataTable
+		Dim dtBudget As DataTable
+		Dim dtWTD As DataTable
+		Dim dtLYPTD As DataTable
+		Dim dtPTD As DataTable
+		Dim dtFiscal As DataTable
 		Dim ReportID As Integer = IIf(Args.Contains("@REPORTID"), Args("@REPORTID"), 1)
 		dtD = New DataTable
-		dtB = New DataTable
-		dtL = New DataTable
-		dtLYPER = New DataTable
-		dtLY = New DataTable
-		dtF = New DataTable
+		dtBudget = New DataTable
+		dtWTD = New DataTable
+		dtPTD = New DataTable
+		dtLYPTD = New DataTable
+		dtFiscal = New DataTable
 
 		If Not Connection Is Nothing Then
 			If Not Connection.State = ConnectionState.Open Then
 				Connection.Open()
 			End If
 
-			isql = GetResourceText("PNLFormat_SQL.txt")
-			isql = isql.Replace("FROM dbo.tblGLReportDetailLayout as Layout", "FROM dbo.tblGLReportDetailLayout1 as Layout")
-			dsql = GetResourceText("PNLBudget_SQL.txt")
+			formatsql = GetResourceText("PNLFormat_SQL.txt")
+			formatsql = formatsql.Replace("FROM dbo.tblGLReportDetailLayout as Layout", "FROM dbo.tblGLReportDetailLayout1 as Layout")
+			budgetsql = GetResourceText("PNLBudget_SQL.txt")
 			fsql = GetResourceText("PNLFiscal_SQL.txt")
-			fiscaldays = GetResourceText("PNLDateRange_SQL.txt")
+			daterangesql = GetResourceText("PNLDateRange_SQL.txt")
 
 			If Args("@STARTDATE") = "" Then
 				If Not Args.Contains("@STARTDATE") Then
@@ -1397,21 +1397,21 @@ Public Class StoredProcedures
 			End If
 			If Args("@ENDDATE") = "" Then Args("@ENDDATE") = Args("@STARTDATE")
 
-			Dim today As String
-			today = ""
+			Dim fsqlText As String
+			fsqlText = ""
 
 			Dim fsqlCommand As SqlClient.SqlCommand
 			Dim fsqlDA As SqlClient.SqlDataAdapter
 			Try
-				today = fsql.Replace("#DATETOPROC#", CType(Args.Item("@ENDDATE"), Date).ToShortDateString)
-				fsqlCommand = New SqlClient.SqlCommand(today, Connection)
+				fsqlText = fsql.Replace("#DATETOPROC#", CType(Args.Item("@ENDDATE"), Date).ToShortDateString)
+				fsqlCommand = New SqlClient.SqlCommand(fsqlText, Connection)
 				fsqlCommand.CommandTimeout = 900
 				fsqlDA = New SqlClient.SqlDataAdapter(fsqlCommand)
-				fsqlDA.Fill(dtF)
+				fsqlDA.Fill(dtFiscal)
 
 				Dim cmd As String
 
-				cmd = isql.Replace("#STARTDATE#", CType(Args.Item("@STARTDATE"), Date).ToShortDateString) _
+				cmd = formatsql.Replace("#STARTDATE#", CType(Args.Item("@STARTDATE"), Date).ToShortDateString) _
 				 .Replace("#ENDDATE#", CType(Args.Item("@ENDDATE"), Date).ToShortDateString) _
 				 .Replace("#REPORTID#", CStr(ReportID))
 				cmd = DoUnitReplacements(cmd, IIf(Args.Contains("@REPORTTYPE"), CType(Args("@REPORTTYPE"), String), ""), IIf(Args.Contains("@REPORTON"), CType(Args("@REPORTON"), String), ""))
@@ -1421,46 +1421,46 @@ Public Class StoredProcedures
 				Dim sqlDA1 As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter(sqlCommand1)
 				sqlDA1.Fill(dtD)
 
-				cmd = dsql.Replace("#FISCALYEAR#", CType(dtF.Rows(0).Item("FiscalYear"), String)) _
-				.Replace("#FISCALPERIOD#", CType(dtF.Rows(0).Item("FiscalPeriod"), String))
+				cmd = budgetsql.Replace("#FISCALYEAR#", CType(dtFiscal.Rows(0).Item("FiscalYear"), String)) _
+				.Replace("#FISCALPERIOD#", CType(dtFiscal.Rows(0).Item("FiscalPeriod"), String))
 				cmd = DoUnitReplacements(cmd, IIf(Args.Contains("@REPORTTYPE"), CType(Args("@REPORTTYPE"), String), ""), IIf(Args.Contains("@REPORTON"), CType(Args("@REPORTON"), String), ""))
 
 				sqlCommand1 = New SqlClient.SqlCommand(cmd, Connection)
 				sqlCommand1.CommandTimeout = 900
 				sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 				sqlDA1 = New SqlClient.SqlDataAdapter(sqlCommand1)
-				sqlDA1.Fill(dtB)
+				sqlDA1.Fill(dtBudget)
 
-				cmd = fiscaldays.Replace("#STARTDATE#", CType(dtF.Rows(0).Item("FirstDayOfWeek"), Date).ToShortDateString) _
-				 .Replace("#ENDDATE#", CType(dtF.Rows(0).Item("DateToProc"), Date).ToShortDateString)
+				cmd = daterangesql.Replace("#STARTDATE#", CType(dtFiscal.Rows(0).Item("FirstDayOfWeek"), Date).ToShortDateString) _
+				 .Replace("#ENDDATE#", CType(dtFiscal.Rows(0).Item("DateToProc"), Date).ToShortDateString)
 				cmd = DoUnitReplacements(cmd, IIf(Args.Contains("@REPORTTYPE"), CType(Args("@REPORTTYPE"), String), ""), IIf(Args.Contains("@REPORTON"), CType(Args("@REPORTON"), String), ""))
 
 				sqlCommand1 = New SqlClient.SqlCommand(cmd, Connection)
 				sqlCommand1.CommandTimeout = 900
 				sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 				sqlDA1 = New SqlClient.SqlDataAdapter(sqlCommand1)
-				sqlDA1.Fill(dtL)
+				sqlDA1.Fill(dtWTD)
 
-				cmd = fiscaldays.Replace("#STARTDATE#", CType(dtF.Rows(0).Item("FirstDayOfPeriod"), Date).ToShortDateString) _
-				 .Replace("#ENDDATE#", CType(dtF.Rows(0).Item("DateToProc"), Date).ToShortDateString)
+				cmd = daterangesql.Replace("#STARTDATE#", CType(dtFiscal.Rows(0).Item("FirstDayOfPeriod"), Date).ToShortDateString) _
+				 .Replace("#ENDDATE#", CType(dtFiscal.Rows(0).Item("DateToProc"), Date).ToShortDateString)
 				cmd = DoUnitReplacements(cmd, IIf(Args.Contains("@REPORTTYPE"), CType(Args("@REPORTTYPE"), String), ""), IIf(Args.Contains("@REPORTON"), CType(Args("@REPORTON"), String), ""))
 
 				sqlCommand1 = New SqlClient.SqlCommand(cmd, Connection)
 				sqlCommand1.CommandTimeout = 900
 				sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 				sqlDA1 = New SqlClient.SqlDataAdapter(sqlCommand1)
-				sqlDA1.Fill(dtLYPER)
+				sqlDA1.Fill(dtPTD)
 
-				If CType(dtF.Rows(0).Item("DateToProcLY"), Date) <> CDate("1/1/1900") Then
-					cmd = fiscaldays.Replace("#STARTDATE#", CType(dtF.Rows(0).Item("FirstDayOfPeriodLY"), Date).ToShortDateString) _
-					 .Replace("#ENDDATE#", CType(dtF.Rows(0).Item("DateToProcLY"), Date).ToShortDateString)
+				If CType(dtFiscal.Rows(0).Item("DateToProcLY"), Date) <> CDate("1/1/1900") Then
+					cmd = daterangesql.Replace("#STARTDATE#", CType(dtFiscal.Rows(0).Item("FirstDayOfPeriodLY"), Date).ToShortDateString) _
+					 .Replace("#ENDDATE#", CType(dtFiscal.Rows(0).Item("DateToProcLY"), Date).ToShortDateString)
 					cmd = DoUnitReplacements(cmd, IIf(Args.Contains("@REPORTTYPE"), CType(Args("@REPORTTYPE"), String), ""), IIf(Args.Contains("@REPORTON"), CType(Args("@REPORTON"), String), ""))
 
 					sqlCommand1 = New SqlClient.SqlCommand(cmd, Connection)
 					sqlCommand1.CommandTimeout = 900
 					sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 					sqlDA1 = New SqlClient.SqlDataAdapter(sqlCommand1)
-					sqlDA1.Fill(dtLY)
+					sqlDA1.Fill(dtLYPTD)
 				End If
 				Connection.Close()
 				sqlCommand1 = Nothing
@@ -1474,24 +1474,24 @@ Public Class StoredProcedures
 				For Each row As DataRow In dtD.Rows
 					If row.Item("DetailID") <> 0 Then
 						Try
-							dtD.Rows(ind).Item("WTD") = dtL.Select("DetailID=" & row.Item("DetailID"))(0).Item("DateTotal")
+							dtD.Rows(ind).Item("WTD") = dtWTD.Select("DetailID=" & row.Item("DetailID"))(0).Item("DateTotal")
 						Catch
 
 						End Try
 						Try
-							dtD.Rows(ind).Item("PTD") = dtLYPER.Select("DetailID=" & row.Item("DetailID"))(0).Item("DateTotal")
-						Catch
-
-						End Try
-
-						Try
-							dtD.Rows(ind).Item("LYPTD") = dtLY.Select("DetailID=" & row.Item("DetailID"))(0).Item("DateTotal")
+							dtD.Rows(ind).Item("PTD") = dtPTD.Select("DetailID=" & row.Item("DetailID"))(0).Item("DateTotal")
 						Catch
 
 						End Try
 
 						Try
-							dtD.Rows(ind).Item("Budget") = dtB.Select("DetailID=" & row.Item("DetailID"))(0).Item("DateTotal")
+							dtD.Rows(ind).Item("LYPTD") = dtLYPTD.Select("DetailID=" & row.Item("DetailID"))(0).Item("DateTotal")
+						Catch
+
+						End Try
+
+						Try
+							dtD.Rows(ind).Item("Budget") = dtBudget.Select("DetailID=" & row.Item("DetailID"))(0).Item("DateTotal")
 						Catch
 
 						End Try
@@ -1500,7 +1500,7 @@ Public Class StoredProcedures
 
 				Next
 
-				Dim legacySQL As String = ""
+				Dim lastFilter As String = ""
 
 				Try
 					'Fix ReverseSign
@@ -1531,7 +1531,7 @@ Public Class StoredProcedures
 								End If
 							Next
 							selectSQL = selectSQL.Substring(0, selectSQL.Length - 3)
-							legacySQL = "Add:" & selectSQL
+							lastFilter = "Add:" & selectSQL
 							Dim drd As DataRow
 							For Each drd In dtD.Select(selectSQL)
 								dtD.Rows(ind).Item("DateTotal") += drd.Item("DateTotal")
@@ -1552,7 +1552,7 @@ Public Class StoredProcedures
 								End If
 							Next
 							selectSQL = selectSQL.Substring(0, selectSQL.Length - 3)
-							legacySQL = "Subtract:" & selectSQL
+							lastFilter = "Subtract:" & selectSQL
 							Dim drd As DataRow
 							For Each drd In dtD.Select(selectSQL)
 								dtD.Rows(ind).Item("DateTotal") -= drd.Item("DateTotal")
@@ -1626,35 +1626,35 @@ Public Class StoredProcedures
 	End Function
 
 	Public Function GetSRCPNLMiniReport(ByVal Connection As SqlClient.SqlConnection, ByVal Params As DSXParameterCollection) As DataTable
-		Dim isql As String, dsql As String, fsql As String
-		Dim fiscaldays As String
+		Dim formatsql As String, budgetsql As String, fsql As String
+		Dim daterangesql As String
 		Dim Args As SortedList = Me.GetArguments(Params)
 		Dim dtD As DataTable
-		Dim dtB As DataTable
-		Dim dtL As DataTable
-		Dim dtLY As DataTable
-		Dim dtLYPER As DataTable
-		Dim dtF As DataTable
+		Dim dtBudget As DataTable
+		Dim dtLYDay As DataTable
+		Dim dtLYPTD As DataTable
+		Dim dtPTD As DataTable
+		Dim dtFiscal As DataTable
 		Dim ReportID As Integer = IIf(Args.Contains("@REPORTID"), Args("@REPORTID"), 1)
 		dtD = New DataTable
-		dtB = New DataTable
-		dtL = New DataTable
-		dtLYPER = New DataTable
-		dtLY = New DataTable
-		dtF = New DataTable
+		dtBudget = New DataTable
+		dtLYDay = New DataTable
+		dtPTD = New DataTable
+		dtLYPTD = New DataTable
+		dtFiscal = New DataTable
 
 		If Not Connection Is Nothing Then
 			If Not Connection.State = ConnectionState.Open Then
 				Connection.Open()
 			End If
 
-			isql = GetResourceText("PNLMiniFormat_SQL.txt")
+			formatsql = GetResourceText("PNLMiniFormat_SQL.txt")
 
-			dsql = GetResourceText("PNLBudget_SQL.txt")
+			budgetsql = GetResourceText("PNLBudget_SQL.txt")
 
 			fsql = GetResourceText("PNLFiscal_SQL.txt")
 
-			fiscaldays = GetResourceText("PNLDateRange_SQL.txt")
+			daterangesql = GetResourceText("PNLDateRange_SQL.txt")
 
 			If Args("@STARTDATE") = "" Then
 				If Not Args.Contains("@STARTDATE") Then
@@ -1665,21 +1665,21 @@ Public Class StoredProcedures
 			End If
 			If Args("@ENDDATE") = "" Then Args("@ENDDATE") = Args("@STARTDATE")
 
-			Dim today As String
-			today = ""
+			Dim fsqlText As String
+			fsqlText = ""
 
 			Dim fsqlCommand As SqlClient.SqlCommand
 			Dim fsqlDA As SqlClient.SqlDataAdapter
 			Try
-				today = fsql.Replace("#DATETOPROC#", CType(Args.Item("@ENDDATE"), Date).ToShortDateString)
-				fsqlCommand = New SqlClient.SqlCommand(today, Connection)
+				fsqlText = fsql.Replace("#DATETOPROC#", CType(Args.Item("@ENDDATE"), Date).ToShortDateString)
+				fsqlCommand = New SqlClient.SqlCommand(fsqlText, Connection)
 				fsqlCommand.CommandTimeout = 900
 				fsqlDA = New SqlClient.SqlDataAdapter(fsqlCommand)
-				fsqlDA.Fill(dtF)
+				fsqlDA.Fill(dtFiscal)
 
 				Dim cmd As String
 
-				cmd = isql.Replace("#STARTDATE#", CType(Args.Item("@STARTDATE"), Date).ToShortDateString) _
+				cmd = formatsql.Replace("#STARTDATE#", CType(Args.Item("@STARTDATE"), Date).ToShortDateString) _
 				 .Replace("#ENDDATE#", CType(Args.Item("@ENDDATE"), Date).ToShortDateString) _
 				 .Replace("#REPORTID#", CStr(ReportID)) _
 				.Replace("WTD = 0,", "[LY] = 0,")
@@ -1690,36 +1690,36 @@ Public Class StoredProcedures
 				Dim sqlDA1 As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter(sqlCommand1)
 				sqlDA1.Fill(dtD)
 
-				cmd = fiscaldays.Replace("#STARTDATE#", CType(dtF.Rows(0).Item("FirstDayOfPeriod"), Date).ToShortDateString) _
-				 .Replace("#ENDDATE#", CType(dtF.Rows(0).Item("DateToProc"), Date).ToShortDateString)
+				cmd = daterangesql.Replace("#STARTDATE#", CType(dtFiscal.Rows(0).Item("FirstDayOfPeriod"), Date).ToShortDateString) _
+				 .Replace("#ENDDATE#", CType(dtFiscal.Rows(0).Item("DateToProc"), Date).ToShortDateString)
 				cmd = DoUnitReplacements(cmd, IIf(Args.Contains("@REPORTTYPE"), CType(Args("@REPORTTYPE"), String), ""), IIf(Args.Contains("@REPORTON"), CType(Args("@REPORTON"), String), ""))
 
 				sqlCommand1 = New SqlClient.SqlCommand(cmd, Connection)
 				sqlCommand1.CommandTimeout = 900
 				sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 				sqlDA1 = New SqlClient.SqlDataAdapter(sqlCommand1)
-				sqlDA1.Fill(dtLYPER)
+				sqlDA1.Fill(dtPTD)
 
-				If CType(dtF.Rows(0).Item("DateToProcLY"), Date) <> CDate("1/1/1900") Then
-					cmd = fiscaldays.Replace("#STARTDATE#", CType(dtF.Rows(0).Item("FirstDayOfPeriodLY"), Date).ToShortDateString) _
-					 .Replace("#ENDDATE#", CType(dtF.Rows(0).Item("DateToProcLY"), Date).ToShortDateString)
+				If CType(dtFiscal.Rows(0).Item("DateToProcLY"), Date) <> CDate("1/1/1900") Then
+					cmd = daterangesql.Replace("#STARTDATE#", CType(dtFiscal.Rows(0).Item("FirstDayOfPeriodLY"), Date).ToShortDateString) _
+					 .Replace("#ENDDATE#", CType(dtFiscal.Rows(0).Item("DateToProcLY"), Date).ToShortDateString)
 					cmd = DoUnitReplacements(cmd, IIf(Args.Contains("@REPORTTYPE"), CType(Args("@REPORTTYPE"), String), ""), IIf(Args.Contains("@REPORTON"), CType(Args("@REPORTON"), String), ""))
 
 					sqlCommand1 = New SqlClient.SqlCommand(cmd, Connection)
 					sqlCommand1.CommandTimeout = 900
 					sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 					sqlDA1 = New SqlClient.SqlDataAdapter(sqlCommand1)
-					sqlDA1.Fill(dtLY)
+					sqlDA1.Fill(dtLYPTD)
 
-					cmd = fiscaldays.Replace("#STARTDATE#", CType(dtF.Rows(0).Item("DateToProcLY"), Date).ToShortDateString) _
-						.Replace("#ENDDATE#", CType(dtF.Rows(0).Item("DateToProcLY"), Date).ToShortDateString)
+					cmd = daterangesql.Replace("#STARTDATE#", CType(dtFiscal.Rows(0).Item("DateToProcLY"), Date).ToShortDateString) _
+						.Replace("#ENDDATE#", CType(dtFiscal.Rows(0).Item("DateToProcLY"), Date).ToShortDateString)
 					cmd = DoUnitReplacements(cmd, IIf(Args.Contains("@REPORTTYPE"), CType(Args("@REPORTTYPE"), String), ""), IIf(Args.Contains("@REPORTON"), CType(Args("@REPORTON"), String), ""))
 
 					sqlCommand1 = New SqlClient.SqlCommand(cmd, Connection)
 					sqlCommand1.CommandTimeout = 900
 					sqlCommand1.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & Args("@REPORTON")))
 					sqlDA1 = New SqlClient.SqlDataAdapter(sqlCommand1)
-					sqlDA1.Fill(dtL)
+					sqlDA1.Fill(dtLYDay)
 				End If
 
 
@@ -1737,27 +1737,27 @@ Public Class StoredProcedures
 				For Each row As DataRow In dtD.Rows
 					If row.Item("DetailID") <> 0 Then
 						Try
-							dtD.Rows(ind).Item("LY") = dtL.Select("DetailID=" & row.Item("DetailID"))(0).Item("DateTotal")
+							dtD.Rows(ind).Item("LY") = dtLYDay.Select("DetailID=" & row.Item("DetailID"))(0).Item("DateTotal")
 						Catch
 
 						End Try
 						Try
-							dtD.Rows(ind).Item("PTD") = dtLYPER.Select("DetailID=" & row.Item("DetailID"))(0).Item("DateTotal")
+							dtD.Rows(ind).Item("PTD") = dtPTD.Select("DetailID=" & row.Item("DetailID"))(0).Item("DateTotal")
 						Catch
 
 						End Try
 
 						Try
-							dtD.Rows(ind).Item("LYPTD") = dtLY.Select("DetailID=" & row.Item("DetailID"))(0).Item("DateTotal")
+							dtD.Rows(ind).Item("LYPTD") = dtLYPTD.Select("DetailID=" & row.Item("DetailID"))(0).Item("DateTotal")
 						Catch
 
 						End Try
 					End If
-					dtD.Rows(ind).Item("DateLY") = CType(dtF.Rows(0).Item("DateToProcLY"), Date).ToShortDateString
+					dtD.Rows(ind).Item("DateLY") = CType(dtFiscal.Rows(0).Item("DateToProcLY"), Date).ToShortDateString
 					ind += 1
 				Next
 
-				Dim legacySQL As String = ""
+				Dim lastFilter As String = ""
 
 				Try
 					'Fix ReverseSign
@@ -1787,7 +1787,7 @@ Public Class StoredProcedures
 								End If
 							Next
 							selectSQL = selectSQL.Substring(0, selectSQL.Length - 3)
-							legacySQL = "Add:" & selectSQL
+							lastFilter = "Add:" & selectSQL
 							Dim drd As DataRow
 							For Each drd In dtD.Select(selectSQL)
 								dtD.Rows(ind).Item("DateTotal") += drd.Item("DateTotal")
@@ -1807,7 +1807,7 @@ Public Class StoredProcedures
 								End If
 							Next
 							selectSQL = selectSQL.Substring(0, selectSQL.Length - 3)
-							legacySQL = "Subtract:" & selectSQL
+							lastFilter = "Subtract:" & selectSQL
 							Dim drd As DataRow
 							For Each drd In dtD.Select(selectSQL)
 								dtD.Rows(ind).Item("DateTotal") -= drd.Item("DateTotal")
