@@ -71,7 +71,7 @@ Public Class RestartRS
         If Me.IsHandleCreated Then Me.Invoke(New Action(Sub() lblStatus.Text = txt))
     End Sub
 
-    Private Sub DoStuff()
+    Private Sub RunRestart()
         Thread.Sleep(1000)
 
         WriteInfo("Stopping Reporting Services...")
@@ -89,7 +89,7 @@ Public Class RestartRS
     Private Sub RestartRS_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' net.exe runs and is waited on off the UI thread, so the dialog appears while the service
         ' restarts.
-        Dim t As New Thread(New ThreadStart(AddressOf DoStuff))
+        Dim t As New Thread(New ThreadStart(AddressOf RunRestart))
         t.Start()
     End Sub
 End Class
