@@ -61,7 +61,6 @@ Public Class DSXDataReader
     Friend Sub CreateDataSet(ByVal Parameters As DSXParameterCollection, ByVal Connection As DSXConnection)
         Dim DSF As DataSetFactory
         Dim sqlConn As SqlConnection
-        Dim sqlCmd As SqlCommand
         Dim ex As Exception
 
         Try
