@@ -15,7 +15,7 @@ Partial Public Class StoredProcedures
         Dim sqlDA As SqlClient.SqlDataAdapter
 
 
-        Dim dt1 As New DataTable 'Summary Return DataTable
+        Dim dtReport As New DataTable 'Summary Return DataTable
         Dim dtWTD As New DataTable
         Dim dtWTDLY As New DataTable
         Dim dtQTD As New DataTable
@@ -73,7 +73,7 @@ Partial Public Class StoredProcedures
                 sqlCmd.CommandTimeout = 60
                 sqlCmd.Parameters.Add(New SqlClient.SqlParameter("@ReportOn", "" & args("@REPORTON")))
                 sqlDA = New SqlClient.SqlDataAdapter(sqlCmd)
-                sqlDA.Fill(dt1)
+                sqlDA.Fill(dtReport)
 
                 'Get Week
                 sql = SourceDateWeek.Replace("#STARTDATE#", CDate(DateDT.Rows(0)("FirstDayOfWeek")).ToShortDateString).Replace("#ENDDATE#", CDate(DateDT.Rows(0)("DateToProc")).ToShortDateString)
@@ -173,40 +173,40 @@ Partial Public Class StoredProcedures
             Try    'Now iterate through table and get actual values.
                 'Loop through that data and put it into the correct row
                 Dim x As Integer = 0
-                For Each row1 As DataRow In dt1.Rows
+                For Each row1 As DataRow In dtReport.Rows
                     If row1("DetailID") <> 0 Then
                         Try
-                            dt1.Rows(x)("WTD") = dtWTD.Select("DetailID=" & row1("DetailID"))(0)("DateTotal")
+                            dtReport.Rows(x)("WTD") = dtWTD.Select("DetailID=" & row1("DetailID"))(0)("DateTotal")
                         Catch
                         End Try
                         Try
-                            dt1.Rows(x)("QTD") = dtQTD.Select("DetailID=" & row1("DetailID"))(0)("DateTotal")
+                            dtReport.Rows(x)("QTD") = dtQTD.Select("DetailID=" & row1("DetailID"))(0)("DateTotal")
                         Catch
                         End Try
                         Try
-                            dt1.Rows(x)("PTD") = dtPTD.Select("DetailID=" & row1("DetailID"))(0)("DateTotal")
+                            dtReport.Rows(x)("PTD") = dtPTD.Select("DetailID=" & row1("DetailID"))(0)("DateTotal")
                         Catch
                         End Try
                         Try
-                            dt1.Rows(x)("YTD") = dtYTD.Select("DetailID=" & row1("DetailID"))(0)("DateTotal")
-                        Catch
-                        End Try
-
-                        Try
-                            dt1.Rows(x)("LYWTD") = dtWTDLY.Select("DetailID=" & row1("DetailID"))(0)("DateTotal")
-                        Catch
-                        End Try
-                        Try
-                            dt1.Rows(x)("LYQTD") = dtQTDLY.Select("DetailID=" & row1("DetailID"))(0)("DateTotal")
-                        Catch
-                        End Try
-                        Try
-                            dt1.Rows(x)("LYPTD") = dtPTDLY.Select("DetailID=" & row1("DetailID"))(0)("DateTotal")
+                            dtReport.Rows(x)("YTD") = dtYTD.Select("DetailID=" & row1("DetailID"))(0)("DateTotal")
                         Catch
                         End Try
 
                         Try
-                            dt1.Rows(x)("LYYTD") = dtYTDLY.Select("DetailID=" & row1("DetailID"))(0)("DateTotal")
+                            dtReport.Rows(x)("LYWTD") = dtWTDLY.Select("DetailID=" & row1("DetailID"))(0)("DateTotal")
+                        Catch
+                        End Try
+                        Try
+                            dtReport.Rows(x)("LYQTD") = dtQTDLY.Select("DetailID=" & row1("DetailID"))(0)("DateTotal")
+                        Catch
+                        End Try
+                        Try
+                            dtReport.Rows(x)("LYPTD") = dtPTDLY.Select("DetailID=" & row1("DetailID"))(0)("DateTotal")
+                        Catch
+                        End Try
+
+                        Try
+                            dtReport.Rows(x)("LYYTD") = dtYTDLY.Select("DetailID=" & row1("DetailID"))(0)("DateTotal")
                         Catch
                         End Try
 
@@ -220,17 +220,17 @@ Partial Public Class StoredProcedures
                 Try
 
                     x = 0
-                    For Each row1 As DataRow In dt1.Rows
+                    For Each row1 As DataRow In dtReport.Rows
                         If row1("ReverseSign") = True Then
-                            dt1.Rows(x)("DateTotal") = dt1.Rows(x)("DateTotal") * -1
-                            dt1.Rows(x)("WTD") = dt1.Rows(x)("WTD") * -1
-                            dt1.Rows(x)("QTD") = dt1.Rows(x)("QTD") * -1
-                            dt1.Rows(x)("PTD") = dt1.Rows(x)("PTD") * -1
-                            dt1.Rows(x)("YTD") = dt1.Rows(x)("YTD") * -1
-                            dt1.Rows(x)("LYWTD") = dt1.Rows(x)("LYWTD") * -1
-                            dt1.Rows(x)("LYQTD") = dt1.Rows(x)("LYQTD") * -1
-                            dt1.Rows(x)("LYPTD") = dt1.Rows(x)("LYPTD") * -1
-                            dt1.Rows(x)("LYYTD") = dt1.Rows(x)("LYYTD") * -1
+                            dtReport.Rows(x)("DateTotal") = dtReport.Rows(x)("DateTotal") * -1
+                            dtReport.Rows(x)("WTD") = dtReport.Rows(x)("WTD") * -1
+                            dtReport.Rows(x)("QTD") = dtReport.Rows(x)("QTD") * -1
+                            dtReport.Rows(x)("PTD") = dtReport.Rows(x)("PTD") * -1
+                            dtReport.Rows(x)("YTD") = dtReport.Rows(x)("YTD") * -1
+                            dtReport.Rows(x)("LYWTD") = dtReport.Rows(x)("LYWTD") * -1
+                            dtReport.Rows(x)("LYQTD") = dtReport.Rows(x)("LYQTD") * -1
+                            dtReport.Rows(x)("LYPTD") = dtReport.Rows(x)("LYPTD") * -1
+                            dtReport.Rows(x)("LYYTD") = dtReport.Rows(x)("LYYTD") * -1
                         End If
                         x = x + 1
                     Next
@@ -240,7 +240,7 @@ Partial Public Class StoredProcedures
                     Dim strSelect As String = ""
 
 
-                    For Each dr As DataRow In dt1.Rows
+                    For Each dr As DataRow In dtReport.Rows
                         strSelect = ""
                         If IsDBNull(dr("AddIDs")) = False AndAlso dr("AddIDs") <> "" Then
 
@@ -256,17 +256,17 @@ Partial Public Class StoredProcedures
                             strSelect = strSelect.Substring(0, strSelect.Length - 3)
 
                             strLastSelect = "Add:" & strSelect
-                            For Each dr1 As DataRow In dt1.Select(strSelect)
+                            For Each dr1 As DataRow In dtReport.Select(strSelect)
                                 'Add that to the end of other row value.
-                                dt1.Rows(x)("DateTotal") += dr1("DateTotal")
-                                dt1.Rows(x)("WTD") += dr1("WTD")
-                                dt1.Rows(x)("QTD") += dr1("QTD")
-                                dt1.Rows(x)("PTD") += dr1("PTD")
-                                dt1.Rows(x)("YTD") += dr1("YTD")
-                                dt1.Rows(x)("LYWTD") += dr1("LYWTD")
-                                dt1.Rows(x)("LYQTD") += dr1("LYQTD")
-                                dt1.Rows(x)("LYPTD") += dr1("LYPTD")
-                                dt1.Rows(x)("LYYTD") += dr1("LYYTD")
+                                dtReport.Rows(x)("DateTotal") += dr1("DateTotal")
+                                dtReport.Rows(x)("WTD") += dr1("WTD")
+                                dtReport.Rows(x)("QTD") += dr1("QTD")
+                                dtReport.Rows(x)("PTD") += dr1("PTD")
+                                dtReport.Rows(x)("YTD") += dr1("YTD")
+                                dtReport.Rows(x)("LYWTD") += dr1("LYWTD")
+                                dtReport.Rows(x)("LYQTD") += dr1("LYQTD")
+                                dtReport.Rows(x)("LYPTD") += dr1("LYPTD")
+                                dtReport.Rows(x)("LYYTD") += dr1("LYYTD")
                             Next
                         End If
 
@@ -283,17 +283,17 @@ Partial Public Class StoredProcedures
                             strSelect = strSelect.Substring(0, strSelect.Length - 3)
 
                             strLastSelect = "Subtract:" & strSelect
-                            For Each dr1 As DataRow In dt1.Select(strSelect)
+                            For Each dr1 As DataRow In dtReport.Select(strSelect)
                                 'Subtract that from the end of other row value.
-                                dt1.Rows(x)("DateTotal") -= dr1("DateTotal")
-                                dt1.Rows(x)("WTD") -= dr1("WTD")
-                                dt1.Rows(x)("QTD") -= dr1("QTD")
-                                dt1.Rows(x)("PTD") -= dr1("PTD")
-                                dt1.Rows(x)("YTD") -= dr1("YTD")
-                                dt1.Rows(x)("LYWTD") -= dr1("LYWTD")
-                                dt1.Rows(x)("LYQTD") -= dr1("LYQTD")
-                                dt1.Rows(x)("LYPTD") -= dr1("LYPTD")
-                                dt1.Rows(x)("LYYTD") -= dr1("LYYTD")
+                                dtReport.Rows(x)("DateTotal") -= dr1("DateTotal")
+                                dtReport.Rows(x)("WTD") -= dr1("WTD")
+                                dtReport.Rows(x)("QTD") -= dr1("QTD")
+                                dtReport.Rows(x)("PTD") -= dr1("PTD")
+                                dtReport.Rows(x)("YTD") -= dr1("YTD")
+                                dtReport.Rows(x)("LYWTD") -= dr1("LYWTD")
+                                dtReport.Rows(x)("LYQTD") -= dr1("LYQTD")
+                                dtReport.Rows(x)("LYPTD") -= dr1("LYPTD")
+                                dtReport.Rows(x)("LYYTD") -= dr1("LYYTD")
                             Next
                         End If
                         x = x + 1
@@ -302,79 +302,79 @@ Partial Public Class StoredProcedures
                     Throw New Exception(ex.Message.ToString & vbCrLf & ex.StackTrace.ToString & vbCrLf & ex.Source.ToString)
                 End Try
                 'Now, create the percentage values.
-                dt1.Columns.Add("DateTotalPerc", GetType(Double))
-                dt1.Columns.Add("WTDPerc", GetType(Double))
-                dt1.Columns.Add("QTDPerc", GetType(Double))
-                dt1.Columns.Add("PTDPerc", GetType(Double))
-                dt1.Columns.Add("YTDPerc", GetType(Double))
-                dt1.Columns.Add("LYWTDPerc", GetType(Double))
-                dt1.Columns.Add("LYQTDPerc", GetType(Double))
-                dt1.Columns.Add("LYPTDPerc", GetType(Double))
-                dt1.Columns.Add("LYYTDPerc", GetType(Double))
+                dtReport.Columns.Add("DateTotalPerc", GetType(Double))
+                dtReport.Columns.Add("WTDPerc", GetType(Double))
+                dtReport.Columns.Add("QTDPerc", GetType(Double))
+                dtReport.Columns.Add("PTDPerc", GetType(Double))
+                dtReport.Columns.Add("YTDPerc", GetType(Double))
+                dtReport.Columns.Add("LYWTDPerc", GetType(Double))
+                dtReport.Columns.Add("LYQTDPerc", GetType(Double))
+                dtReport.Columns.Add("LYPTDPerc", GetType(Double))
+                dtReport.Columns.Add("LYYTDPerc", GetType(Double))
 
                 x = 0
 
 
-                For Each row1 As DataRow In dt1.Rows
+                For Each row1 As DataRow In dtReport.Rows
                     If row1("PercDivReportID") <> 0 Then
-                        If dt1.Select("ReportID=" & row1("PercDivReportID")).Length > 0 Then
+                        If dtReport.Select("ReportID=" & row1("PercDivReportID")).Length > 0 Then
 
-                            If dt1.Select("ReportID=" & row1("PercDivReportID"))(0)("DateTotal") <> 0 Then
-                                dt1.Rows(x)("DateTotalPerc") = dt1.Rows(x)("DateTotal") / dt1.Select("ReportID=" & row1("PercDivReportID"))(0)("DateTotal")
+                            If dtReport.Select("ReportID=" & row1("PercDivReportID"))(0)("DateTotal") <> 0 Then
+                                dtReport.Rows(x)("DateTotalPerc") = dtReport.Rows(x)("DateTotal") / dtReport.Select("ReportID=" & row1("PercDivReportID"))(0)("DateTotal")
                             Else
-                                dt1.Rows(x)("DateTotalPerc") = 0.0
+                                dtReport.Rows(x)("DateTotalPerc") = 0.0
                             End If
-                            If dt1.Select("ReportID=" & row1("PercDivReportID"))(0)("WTD") <> 0 Then
-                                dt1.Rows(x)("WTDPerc") = dt1.Rows(x)("WTD") / dt1.Select("ReportID=" & row1("PercDivReportID"))(0)("WTD")
+                            If dtReport.Select("ReportID=" & row1("PercDivReportID"))(0)("WTD") <> 0 Then
+                                dtReport.Rows(x)("WTDPerc") = dtReport.Rows(x)("WTD") / dtReport.Select("ReportID=" & row1("PercDivReportID"))(0)("WTD")
                             Else
-                                dt1.Rows(x)("WTDPerc") = 0.0
+                                dtReport.Rows(x)("WTDPerc") = 0.0
                             End If
-                            If dt1.Select("ReportID=" & row1("PercDivReportID"))(0)("QTD") <> 0 Then
-                                dt1.Rows(x)("QTDPerc") = dt1.Rows(x)("QTD") / dt1.Select("ReportID=" & row1("PercDivReportID"))(0)("QTD")
+                            If dtReport.Select("ReportID=" & row1("PercDivReportID"))(0)("QTD") <> 0 Then
+                                dtReport.Rows(x)("QTDPerc") = dtReport.Rows(x)("QTD") / dtReport.Select("ReportID=" & row1("PercDivReportID"))(0)("QTD")
                             Else
-                                dt1.Rows(x)("QTDPerc") = 0.0
+                                dtReport.Rows(x)("QTDPerc") = 0.0
                             End If
-                            If dt1.Select("ReportID=" & row1("PercDivReportID"))(0)("PTD") <> 0 Then
-                                dt1.Rows(x)("PTDPerc") = dt1.Rows(x)("PTD") / dt1.Select("ReportID=" & row1("PercDivReportID"))(0)("PTD")
+                            If dtReport.Select("ReportID=" & row1("PercDivReportID"))(0)("PTD") <> 0 Then
+                                dtReport.Rows(x)("PTDPerc") = dtReport.Rows(x)("PTD") / dtReport.Select("ReportID=" & row1("PercDivReportID"))(0)("PTD")
                             Else
-                                dt1.Rows(x)("PTDPerc") = 0.0
+                                dtReport.Rows(x)("PTDPerc") = 0.0
                             End If
-                            If dt1.Select("ReportID=" & row1("PercDivReportID"))(0)("YTD") <> 0 Then
-                                dt1.Rows(x)("YTDPerc") = dt1.Rows(x)("YTD") / dt1.Select("ReportID=" & row1("PercDivReportID"))(0)("YTD")
+                            If dtReport.Select("ReportID=" & row1("PercDivReportID"))(0)("YTD") <> 0 Then
+                                dtReport.Rows(x)("YTDPerc") = dtReport.Rows(x)("YTD") / dtReport.Select("ReportID=" & row1("PercDivReportID"))(0)("YTD")
                             Else
-                                dt1.Rows(x)("YTDPerc") = 0.0
+                                dtReport.Rows(x)("YTDPerc") = 0.0
                             End If
-                            If dt1.Select("ReportID=" & row1("PercDivReportID"))(0)("LYWTD") <> 0 Then
-                                dt1.Rows(x)("LYWTDPerc") = dt1.Rows(x)("LYWTD") / dt1.Select("ReportID=" & row1("PercDivReportID"))(0)("LYWTD")
+                            If dtReport.Select("ReportID=" & row1("PercDivReportID"))(0)("LYWTD") <> 0 Then
+                                dtReport.Rows(x)("LYWTDPerc") = dtReport.Rows(x)("LYWTD") / dtReport.Select("ReportID=" & row1("PercDivReportID"))(0)("LYWTD")
                             Else
-                                dt1.Rows(x)("LYWTDPerc") = 0.0
+                                dtReport.Rows(x)("LYWTDPerc") = 0.0
                             End If
-                            If dt1.Select("ReportID=" & row1("PercDivReportID"))(0)("LYQTD") <> 0 Then
-                                dt1.Rows(x)("LYQTDPerc") = dt1.Rows(x)("LYQTD") / dt1.Select("ReportID=" & row1("PercDivReportID"))(0)("LYQTD")
+                            If dtReport.Select("ReportID=" & row1("PercDivReportID"))(0)("LYQTD") <> 0 Then
+                                dtReport.Rows(x)("LYQTDPerc") = dtReport.Rows(x)("LYQTD") / dtReport.Select("ReportID=" & row1("PercDivReportID"))(0)("LYQTD")
                             Else
-                                dt1.Rows(x)("LYQTDPerc") = 0.0
+                                dtReport.Rows(x)("LYQTDPerc") = 0.0
                             End If
-                            If dt1.Select("ReportID=" & row1("PercDivReportID"))(0)("LYPTD") <> 0 Then
-                                dt1.Rows(x)("LYPTDPerc") = dt1.Rows(x)("LYPTD") / dt1.Select("ReportID=" & row1("PercDivReportID"))(0)("LYPTD")
+                            If dtReport.Select("ReportID=" & row1("PercDivReportID"))(0)("LYPTD") <> 0 Then
+                                dtReport.Rows(x)("LYPTDPerc") = dtReport.Rows(x)("LYPTD") / dtReport.Select("ReportID=" & row1("PercDivReportID"))(0)("LYPTD")
                             Else
-                                dt1.Rows(x)("LYPTDPerc") = 0.0
+                                dtReport.Rows(x)("LYPTDPerc") = 0.0
                             End If
-                            If dt1.Select("ReportID=" & row1("PercDivReportID"))(0)("LYYTD") <> 0 Then
-                                dt1.Rows(x)("LYYTDPerc") = dt1.Rows(x)("LYYTD") / dt1.Select("ReportID=" & row1("PercDivReportID"))(0)("LYYTD")
+                            If dtReport.Select("ReportID=" & row1("PercDivReportID"))(0)("LYYTD") <> 0 Then
+                                dtReport.Rows(x)("LYYTDPerc") = dtReport.Rows(x)("LYYTD") / dtReport.Select("ReportID=" & row1("PercDivReportID"))(0)("LYYTD")
                             Else
-                                dt1.Rows(x)("LYYTDPerc") = 0.0
+                                dtReport.Rows(x)("LYYTDPerc") = 0.0
                             End If
                         End If
                     Else
-                        dt1.Rows(x)("DateTotalPerc") = 0.0
-                        dt1.Rows(x)("WTDPerc") = 0.0
-                        dt1.Rows(x)("QTDPerc") = 0.0
-                        dt1.Rows(x)("PTDPerc") = 0.0
-                        dt1.Rows(x)("YTDPerc") = 0.0
-                        dt1.Rows(x)("LYWTDPerc") = 0.0
-                        dt1.Rows(x)("LYQTDPerc") = 0.0
-                        dt1.Rows(x)("LYPTDPerc") = 0.0
-                        dt1.Rows(x)("LYYTDPerc") = 0.0
+                        dtReport.Rows(x)("DateTotalPerc") = 0.0
+                        dtReport.Rows(x)("WTDPerc") = 0.0
+                        dtReport.Rows(x)("QTDPerc") = 0.0
+                        dtReport.Rows(x)("PTDPerc") = 0.0
+                        dtReport.Rows(x)("YTDPerc") = 0.0
+                        dtReport.Rows(x)("LYWTDPerc") = 0.0
+                        dtReport.Rows(x)("LYQTDPerc") = 0.0
+                        dtReport.Rows(x)("LYPTDPerc") = 0.0
+                        dtReport.Rows(x)("LYYTDPerc") = 0.0
                     End If
 
                     x = x + 1
@@ -384,8 +384,8 @@ Partial Public Class StoredProcedures
                 'If this report is summary level, then remove all detail rows except totals and subtotals.
                 If args.Contains("@REPORTDETAIL") Then
                     If CStr(args("@REPORTDETAIL")).ToLower = "summary" Then
-                        For Each drw As DataRow In dt1.Select("CalcDetailAmt = 0 AND CalcReportAmt=0")
-                            dt1.Rows.Remove(drw)
+                        For Each drw As DataRow In dtReport.Select("CalcDetailAmt = 0 AND CalcReportAmt=0")
+                            dtReport.Rows.Remove(drw)
                         Next
                     End If
                 End If
@@ -394,7 +394,7 @@ Partial Public Class StoredProcedures
                 Throw New Exception(ex.Message.ToString & vbCrLf & ex.StackTrace.ToString & vbCrLf & ex.Source.ToString)
             End Try
 
-            Return dt1
+            Return dtReport
 
         Else
             Throw New Exception("Invalid connection")
