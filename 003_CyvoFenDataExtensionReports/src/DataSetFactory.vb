@@ -48,7 +48,7 @@ Public Class DataSetFactory
 
     #Region "Class Methods"
         Public Sub New()
-            m_pnlProcedures = New StoredProcedures
+            m_PNLProcedures = New StoredProcedures
         End Sub
 
         Public Function ProcessProcedure(ByVal ProcedureName As String) As DataSet
