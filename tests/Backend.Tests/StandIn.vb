@@ -18,7 +18,7 @@ Public Class StandIn
         System.IO.Directory.CreateDirectory(Folder)
         Dim Arguments As String = String.Format("""{0}"" --port 0 --user {1} --password {2} --data ""{3}"" --database Warehouse ""{4}""",
             System.IO.Path.Combine(Root, "stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll"), User, Password, Folder,
-            System.IO.Path.Combine(Root, "001_CyvoFenDataExtensionFinancials/src/Warehouse.sql"))
+            System.IO.Path.Combine(Root, "CyvoFenDataExtensionFinancials/src/Warehouse.sql"))
         For i As Integer = 0 To scripts.Length - 1
             Dim Script As String = System.IO.Path.Combine(Folder, "script" & i & ".sql")
             System.IO.File.WriteAllText(Script, scripts(i))
